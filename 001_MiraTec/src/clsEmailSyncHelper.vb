@@ -12,6 +12,16 @@ Public Class AOOutlookErrArgs
     End Sub
 End Class
 
+''' <summary>
+''' Error callback that clsAOGeneral.Register chains: the failing method's name and the error.
+''' </summary>
+Public Delegate Sub AOOutlookErrorDelegate(ByVal MethodName As String, ByVal Args As AOOutlookErrArgs)
+''' <summary>
+''' Progress callback that clsAOGeneral.RegisterForSyncPrograss chains: a message, the number of
+''' records to sync and the current record.
+''' </summary>
+Public Delegate Sub AOOutlookSyncingPrograssDelegate(ByVal message As String, ByVal totalRecordToSync As Integer, ByVal CurrentRecordNo As Integer)
+
 #End Region 'Event Handlers
 
 #Region "Class Definition"
