@@ -950,8 +950,8 @@ Public Class clsAOGeneral
                     Dim lo_rnd_othr As Object = (From [of] In lItems
                                         Where [of].UserProperties.Find("OUTLOOKID") IsNot Nothing AndAlso [of].UserProperties.Find("OUTLOOKID").value.ToString = ls_refID
                                         Select [of]).DefaultIfEmpty.First
-                    ' A calendar match is returned here only when itemOutlookID was given.
-                    If Not String.IsNullOrEmpty(itemOutlookID) AndAlso Not lo_rnd_othr Is Nothing Then
+                    ' A calendar match is returned; otherwise the tasks folder is searched below.
+                    If Not lo_rnd_othr Is Nothing Then
                         Return lo_rnd_othr
                     Else
                         lo_item = gf_GetArchiFolder(OlItemType.olTaskItem)

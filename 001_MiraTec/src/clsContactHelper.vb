@@ -14,8 +14,9 @@ Public Class clsContactHelper
         Try
             go_ContactItem = CType(lf_GetOutlookItemID(contact_id, Outlook.OlItemType.olContactItem, False, ""), Outlook.ContactItem)
             If Not go_ContactItem Is Nothing Then
+                lf_HookContactItem(go_ContactItem, lf_GetAOContact(clsElriTecHelper.gf_getContactByID(contact_id).Rows(0)))
                 ' Display(True) opens the contact modally, so this call blocks until the user
-                ' closes it.
+                ' closes it; edits saved meanwhile are written back to ElriTec.
                 go_ContactItem.Display(True)
             Else
                 MessageBox.Show("Info! This contact has not yet been added to outlook." + vbCrLf _
@@ -42,6 +43,126 @@ Public Class clsContactHelper
     End Sub
 
     ''' <summary>
+    ''' Syncs the user's ElriTec contacts with the archive contacts folder. The ElriTec contacts that
+    ''' changed since the last sync, changed in Outlook or are not in Outlook yet are merged into
+    ''' their Outlook items. With TwoWaySync, the Outlook contacts not linked yet become ElriTec
+    ''' contacts. The deletions recorded in ElriTec are carried out first; the last sync date moves last.
+    ''' </summary>
+    Public Shared Sub gf_SyncContacts(ByVal TwoWaySync As Boolean)
+        Try
+            ' Contacts deleted in ElriTec go first, so that two-way sync does not take them back in.
+            gf_DeleteSyncDeletedItem(Outlook.OlItemType.olContactItem)
+            Dim ldt_lastsync As DateTime = gf_GetLastSyncDate(Outlook.OlItemType.olContactItem)
+            Dim ldt_synced As DataTable = clsElriTecHelper.gf_GetSyncedRecords("user_sync_contact", GlobalUserID)
+            ' Id lists go into the SQL text quoted and comma-separated: 'id1','id2'.
+            Dim lf_IDList = Function(ids As IEnumerable(Of String)) String.Join(",", ids.Select(Function(s) "'" & s.Replace("'", "''") & "'"))
+            Dim ls_AOContactIDs As String = lf_IDList(From r As DataRow In ldt_synced.Rows Select id = r("contact_id").ToString)
+            Dim ls_modifiedIDs() As String = Nothing
+            Dim ls_outlookIDs() As String = Nothing
+            Dim li_total, li_new As Long
+            Dim lo_newcontacts As List(Of Outlook.ContactItem) = Nothing
+            clsOutlookHelper.gf_OutlookContactParameters(ls_modifiedIDs, li_total, li_new, ls_AOContactIDs, lo_newcontacts, ls_outlookIDs, ldt_lastsync)
+            Dim lo_linkedIDs As List(Of String) = clsOutlookHelper.gf_GetSynedIDlist(Outlook.OlItemType.olContactItem)
+            Dim lo_items As List(Of Object) = (From o In gf_GetArchiFolder(Outlook.OlItemType.olContactItem).Items Select o).ToList
+            ' ElriTec to Outlook: an item already linked is merged as an update.
+            Dim ldt_contacts As DataTable = clsElriTecHelper.gf_GetContacts(GlobalUserID, ldt_lastsync, lf_IDList(ls_outlookIDs), lf_IDList(ls_modifiedIDs))
+            Dim li_pos As Integer = 0
+            For Each lo_row As DataRow In ldt_contacts.Rows
+                li_pos += 1
+                AOOutlookSyncInPrograss.Invoke("Syncing contacts to Outlook", ldt_contacts.Rows.Count, li_pos)
+                Dim lo_AOContact As Contact = lf_GetAOContact(lo_row)
+                Dim ls_oid As String = (From r As DataRow In ldt_synced.Rows Where r("contact_id").ToString = lo_AOContact.contact_id.ToString
+                                        Select id = r("sync_id_outlook").ToString).FirstOrDefault
+                lf_SetOutlookContact(lo_AOContact, ls_oid, lo_items, lo_linkedIDs.Contains(ls_oid))
+            Next
+            ' Outlook to ElriTec: the new contacts, checked again as the pass above may have linked some.
+            If TwoWaySync Then
+                Dim ldt_tabs As DataTable = clsElriTecHelper.gf_GetContactPrefrenceValues("ADDRESSTYPE")
+                lo_newcontacts = lf_GetNewOutlookContactList(lo_newcontacts, ls_AOContactIDs)
+                li_pos = 0
+                For Each lo_new As Outlook.ContactItem In lo_newcontacts
+                    li_pos += 1
+                    AOOutlookSyncInPrograss.Invoke("Syncing contacts from Outlook", lo_newcontacts.Count, li_pos)
+                    Dim lo_AOContact As Contact = lf_InitilizeAOContact(lo_new, New Contact, ldt_tabs)
+                    lo_AOContact.MyState = BoState.BoNew
+                    lo_AOContact.save()
+                    clsElriTecHelper.gf_CreateUserContact(Guid.NewGuid, GlobalUserID, lo_AOContact.contact_id, GlobalOlClientID)
+                    lf_LinkContact(lo_new, lo_AOContact.contact_id)
+                Next
+            End If
+            ' Taken after the pass, so the items saved by it do not count as changed next time.
+            gf_SetLastSyncDate(Outlook.OlItemType.olContactItem, DateTime.Now)
+        Catch ex As Exception
+            OnAOOutlookErrorEvnt.Invoke("gf_SyncContacts", New AOOutlookErrArgs(ex.ToString))
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Adds an ElriTec contact to the archive contacts folder (or merges it into its linked item),
+    ''' links it and opens it, so that the user can edit it; edits saved there go back to ElriTec.
+    ''' </summary>
+    Public Shared Sub gf_CreateOutlookContact(ByVal contact_id As Guid, ByVal lo_operation As Enm_Operation)
+        Try
+            Dim lo_AOContact As Contact = lf_GetAOContact(clsElriTecHelper.gf_getContactByID(contact_id).Rows(0))
+            Dim lo_contact As Outlook.ContactItem = lf_SetOutlookContact(lo_AOContact, clsElriTecHelper.gf_GetOutlookEntryID(contact_id, "user_sync_contact"), New List(Of Object), False)
+            lf_HookContactItem(lo_contact, lo_AOContact)
+            lo_contact.Display(True)
+        Catch ex As Exception
+            OnAOOutlookErrorEvnt.Invoke("gf_CreateOutlookContact", New AOOutlookErrArgs(ex.ToString))
+        End Try
+    End Sub
+
+    ''' <summary>An ElriTec contact filled from its contact row.</summary>
+    Private Shared Function lf_GetAOContact(ByVal lo_row As DataRow) As Contact
+        Dim lo_AOContact As New Contact
+        gf_FillObjectProperties(lo_AOContact, lo_row)
+        Return lo_AOContact
+    End Function
+
+    ''' <summary>
+    ''' Merges an ElriTec contact into its Outlook item (lsoid) or a new one, then links and saves
+    ''' the item. Where Outlook's side wins, the ElriTec contact and its addresses are saved too.
+    ''' Returns Nothing, with nothing saved, for a contact that has no sync address.
+    ''' </summary>
+    Private Shared Function lf_SetOutlookContact(ByRef AOContact As Contact, ByVal lsoid As String, ByRef lo_OutlookContacts As List(Of Object), ByVal isupdate As Boolean) As Outlook.ContactItem
+        Dim lo_contact As Outlook.ContactItem = lf_GetMergeContact(AOContact, lsoid, lo_OutlookContacts, isupdate)
+        If lo_contact Is Nothing OrElse go_RecordPr = Enm_RecordPeriority.None Then Return lo_contact
+        If go_RecordPr = Enm_RecordPeriority.Outlook Then
+            AOContact.MyState = BoState.Dirty
+            AOContact.save()
+        End If
+        lf_LinkContact(lo_contact, AOContact.contact_id)
+        Return lo_contact
+    End Function
+
+    ''' <summary>
+    ''' Tags the Outlook contact with its OUTLOOKID (kept if it has one) and the ElriTec contact id,
+    ''' saves it and records the link for the user.
+    ''' </summary>
+    Private Shared Sub lf_LinkContact(ByVal lo_contact As Outlook.ContactItem, ByVal contact_id As Guid)
+        Dim ls_oid As String = lf_GetOutlookID(lo_contact, contact_id.ToString, True)
+        lf_SetObjectProperties(lo_contact, "OUTLOOKID", ls_oid)
+        lf_SetObjectProperties(lo_contact, "ArchiID", contact_id.ToString)
+        lf_SetObjectProperties(lo_contact, "Type", "OLD")
+        lf_SetObjectProperties(lo_contact, "ArchiOS", "SAVE")
+        lo_contact.Save()
+        clsElriTecHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, contact_id, GlobalOlClientID, ls_oid, "user_sync_contact")
+    End Sub
+
+    ''' <summary>
+    ''' Makes the contact the current item and hooks its Write and Close events to lf_ItemSaved and
+    ''' lf_ItemClose, so that edits saved in the inspector are written back to AOContact in ElriTec.
+    ''' </summary>
+    Private Shared Sub lf_HookContactItem(ByVal lo_contact As Outlook.ContactItem, ByVal AOContact As Contact)
+        go_ItemType = Outlook.OlItemType.olContactItem
+        go_ContactItem = lo_contact
+        go_AOContact = AOContact
+        ' Close is also a method of the item, so the events are reached through the event interface.
+        AddHandler CType(lo_contact, Outlook.ItemEvents_10_Event).Write, AddressOf lf_ItemSaved
+        AddHandler CType(lo_contact, Outlook.ItemEvents_10_Event).Close, AddressOf lf_ItemClose
+    End Sub
+
+    ''' <summary>
     ''' Return contacts which are not synced
     ''' </summary>
     ''' <param name="lo_contactlist"></param>
@@ -63,7 +184,7 @@ Public Class clsContactHelper
     ''' <param name="ls_AOEventID"></param>
     ''' <returns>List(Of Outlook.TaskItem)</returns>
     ''' <remarks></remarks>
-    Private Shared Function lf_GetNewOutlookATaskList(ByVal lo_tasklist As List(Of Outlook.TaskItem), ByVal ls_AOEventID As String) As List(Of Outlook.TaskItem)
+    Friend Shared Function lf_GetNewOutlookATaskList(ByVal lo_tasklist As List(Of Outlook.TaskItem), ByVal ls_AOEventID As String) As List(Of Outlook.TaskItem)
         ' Tasks are filtered by the same rule as contacts: no "Type" property, or an ArchiID
         ' not found inside ls_AOEventID.
         Return lo_tasklist.Where(Function(lst) Not (Not lst.UserProperties("Type") Is Nothing AndAlso ls_AOEventID.Contains(lst.UserProperties("ArchiID").Value.ToString))).Select(Function(lst) lst).ToList
@@ -241,7 +362,7 @@ Public Class clsContactHelper
                     If Not strAddr Is Nothing Then
                         If strAddr.Contains(vbCr) Then
                             addrLine1 = strAddr.Substring(0, strAddr.IndexOf(vbCr))
-                            addrLine2 = strAddr.Substring(strAddr.IndexOf(vbCr))
+                            addrLine2 = strAddr.Substring(strAddr.IndexOf(vbCr)).TrimStart(vbCrLf.ToCharArray)
                         Else
                             addrLine1 = .BusinessAddressStreet
                             addrLine2 = String.Empty
@@ -250,9 +371,9 @@ Public Class clsContactHelper
                 End If
             Catch ex As Exception
             End Try
-            ' The two AO address lines are joined with a newline into one Outlook street
+            ' The two AO address lines are joined with a CR LF line break into one Outlook street
             ' value, which the split above takes apart again.
-            Dim adress = _addr.address1 & System.Environment.NewLine.ToString & _addr.address2
+            Dim adress = _addr.address1 & vbCrLf & _addr.address2
             .BusinessAddressStreet = lf_GetMergeVale(adress, .BusinessAddressStreet, lo_RecordPriority)
             .BusinessAddressCity = lf_GetMergeVale(_addr.city, .BusinessAddressCity, lo_RecordPriority)
             .BusinessAddressCountry = lf_GetMergeVale(_addr.country, .BusinessAddressCountry, lo_RecordPriority)
@@ -377,7 +498,7 @@ Public Class clsContactHelper
                 ' Nothing, and the rest of the address is still filled.
                 If strAddr.Contains(vbCr) Then
                     addrLine1 = strAddr.Substring(0, strAddr.IndexOf(vbCr))
-                    addrLine2 = strAddr.Substring(strAddr.IndexOf(vbCr))
+                    addrLine2 = strAddr.Substring(strAddr.IndexOf(vbCr)).TrimStart(vbCrLf.ToCharArray)
                 Else
                     addrLine1 = .BusinessAddressStreet
                     addrLine2 = String.Empty
@@ -455,7 +576,7 @@ Public Class clsContactHelper
                 Dim strAddr As String = .HomeAddressStreet
                 If strAddr.Contains(vbCr) Then
                     addrLine1 = strAddr.Substring(0, strAddr.IndexOf(vbCr))
-                    addrLine2 = strAddr.Substring(strAddr.IndexOf(vbCr))
+                    addrLine2 = strAddr.Substring(strAddr.IndexOf(vbCr)).TrimStart(vbCrLf.ToCharArray)
                 Else
                     addrLine1 = .HomeAddressStreet
                     addrLine2 = String.Empty
@@ -501,7 +622,7 @@ Public Class clsContactHelper
                 Dim strAddr As String = .OtherAddressStreet
                 If strAddr.Contains(vbCr) Then
                     addrLine1 = strAddr.Substring(0, strAddr.IndexOf(vbCr))
-                    addrLine2 = strAddr.Substring(strAddr.IndexOf(vbCr))
+                    addrLine2 = strAddr.Substring(strAddr.IndexOf(vbCr)).TrimStart(vbCrLf.ToCharArray)
                 Else
                     addrLine1 = .OtherAddressStreet
                     addrLine2 = String.Empty

@@ -94,6 +94,35 @@ Public Class clsEmail
     End Sub
 
     ''' <summary>
+    ''' Adds the ElriTec email as an Outlook mail in its project, company, contact or general folder
+    ''' and opens it. Saving it there writes it back to ElriTec through lf_MailSaved.
+    ''' </summary>
+    ''' <param name="id">The email id.</param>
+    Public Shared Sub gf_CreateOutlookEmail(ByVal id As System.Guid)
+        Try
+            ' lf_MailSaved, lf_MoveSavedMail and the attachment upload read these shared fields.
+            li_currentemilid = id
+            CurrentMailID = id
+            go_newmail = lf_CreateNewMail(id)
+            gf_AddAttachment(id, go_newmail)
+            ' The email id is the OUTLOOKID that the sync entry stores, so EMAIL VIEW, the Drafts
+            ' move and the next sync know the mail by it.
+            lf_SetObjectProperties(go_newmail, "OUTLOOKID", id.ToString)
+            lf_SetObjectProperties(go_newmail, "ArchiID", id.ToString)
+            clsElriTecHelper.gf_CreateorUpdatUserSyncEntry(clsAOGeneral.GlobalUserID, id, clsAOGeneral.GlobalOlClientID, id.ToString, "user_sync_email")
+            AddHandler DirectCast(go_newmail, Outlook.ItemEvents_10_Event).Write, AddressOf lf_MailSaved
+            AddHandler DirectCast(go_newmail, Outlook.ItemEvents_10_Event).Close, AddressOf lf_MailClose
+            AddHandler DirectCast(go_newmail, Outlook.ItemEvents_10_Event).Send, AddressOf lf_MailSend
+            ' Display(True) returns once the inspector is closed. A mail saved into Drafts is then
+            ' moved to the target folder.
+            go_newmail.Display(True)
+            lf_MoveSavedMail()
+        Catch ex As Exception
+            clsAOGeneral.OnAOOutlookErrorEvnt.Invoke("gf_CreateOutlookEmail", New AOOutlookErrArgs(ex.ToString))
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Gets the folder by path.
     ''' </summary>
     ''' <param name="FolderPath">The folder path.</param>
@@ -509,7 +538,7 @@ L0:
                 Files = System.IO.Directory.GetFiles(dlls)
             End If
             For Each lo_attachment As Outlook.Attachment In AOattachment
-                If Not Files Is Nothing AndAlso Files.Contains(lo_attachment.FileName) Then
+                If Not Files Is Nothing AndAlso Files.Select(AddressOf System.IO.Path.GetFileName).Contains(lo_attachment.FileName) Then
                     Continue For
                 End If
 
@@ -528,7 +557,7 @@ L0:
                     ' of it, such as "..\x.exe", fails the prefix test and the attachment is
                     ' skipped.
                     Dim ls_attachment_file As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(ls_save_Path, lo_attachment.FileName))
-                    If Not ls_attachment_file.StartsWith(System.IO.Path.GetFullPath(ls_save_Path).TrimEnd("\"c) + "\", StringComparison.OrdinalIgnoreCase) Then
+                    If Not ls_attachment_file.StartsWith(System.IO.Path.GetFullPath(ls_save_Path).TrimEnd(System.IO.Path.DirectorySeparatorChar) + System.IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
                         Continue For
                     End If
                     Dim ls_extension As String = String.Empty
@@ -710,7 +739,7 @@ L0:
                                 Dim ls_queary As DataTable = clsElriTecHelper.gf_GetCompanyEmailInfo(li_folder.EmailParentFolder.ToUpper, ls_OutlookID)
                                 If ls_queary IsNot Nothing AndAlso ls_queary.Rows.Count > 0 Then
                                     Dim olDocid As Guid
-                                    Guid.TryParse(ls_queary.Rows(0)("document_id"), olDocid)
+                                    Guid.TryParse(ls_queary.Rows(0)("document_id").ToString, olDocid)
                                     For Each lo In contactids
                                         'Global contact
                                         If lo = Defaultconatct.ToString AndAlso clsElriTecHelper.gf_IsEmailExists(Defaultconatct, ls_OutlookID) = 1 Then Continue For

@@ -12,9 +12,7 @@ Public Class clsEventHelper
         Try
             Dim AoItem = lf_GetOutlookItemID(event_id, Microsoft.Office.Interop.Outlook.OlItemType.olAppointmentItem, False, "")
             If AoItem IsNot Nothing Then
-                ' Display(True) opens the item modally, so this call returns only after the window
-                ' closes.
-                Call AoItem.Display(True)
+                lf_DisplayEvent(AoItem, event_id)
 
             Else
                 MessageBox.Show("This event has not yet been added to outlook." & vbCrLf & " Please  make sure the event is added to outlook before attempting to view the event", gs_MessageBoxTitle, MessageBoxButtons.OKCancel, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1, _
@@ -35,6 +33,202 @@ Public Class clsEventHelper
         Catch ex As Exception
             OnAOOutlookErrorEvnt.Invoke("gf_TransferOrViewContact", New AOOutlookErrArgs(ex.ToString))
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Opens an event's item hooked, so that saving it in the inspector writes the edits back to
+    ''' ElriTec (lf_ItemSaved) and closing it asks about unsaved ones (lf_ItemClose).
+    ''' </summary>
+    Private Shared Sub lf_DisplayEvent(ByVal lo_item As Object, ByVal event_id As Integer)
+        gi_ItemID = event_id
+        If TypeOf lo_item Is TaskItem Then
+            go_ItemType = OlItemType.olTaskItem
+            go_Task = lo_item
+        Else
+            go_ItemType = OlItemType.olAppointmentItem
+            go_Appointment = lo_item
+        End If
+        AddHandler DirectCast(lo_item, ItemEvents_10_Event).Write, AddressOf lf_ItemSaved
+        AddHandler DirectCast(lo_item, ItemEvents_10_Event).Close, AddressOf lf_ItemClose
+        ' Display(True) opens the item modally, so this call returns only after the window closes.
+        lo_item.Display(True)
+    End Sub
+
+    ''' <summary>
+    ''' EVENT ADD: puts the ElriTec event into its Outlook folder as the sync does, then opens it.
+    ''' </summary>
+    Public Shared Sub gf_CreateOutlookEvent(ByVal event_id As Short, ByVal lo_operation As Enm_Operation)
+        Try
+            lf_DisplayEvent(lf_SyncEvent(clsElriTecHelper.gf_GetEventDetailByID(event_id).Rows(0)), event_id)
+        Catch ex As Exception
+            OnAOOutlookErrorEvnt.Invoke("gf_CreateOutlookEvent", New AOOutlookErrArgs(ex.ToString))
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' EVENT SYNC: the user's ElriTec events into the ElriTec Calendar and Tasks folders
+    ''' (lf_SyncEvent); with TwoWaySync, the appointments and tasks made in Outlook become ElriTec
+    ''' events. Then the items of events deleted in ElriTec go, and the sync date is set.
+    ''' </summary>
+    Public Shared Sub gf_SyncEvents(ByVal TwoWaySync As Boolean)
+        Try
+            gb_syncprocess = True
+            Dim lo_inoutlook As List(Of String) = clsOutlookHelper.gf_GetSynedIDlist(OlItemType.olAppointmentItem)
+            lo_inoutlook.AddRange(clsOutlookHelper.gf_GetSynedIDlist(OlItemType.olTaskItem))
+            ' Events whose item Outlook holds are passed as already synced.
+            Dim ls_insync As String = String.Join(",", From lo_row In clsElriTecHelper.gf_GetSyncedRecords("user_sync_event", GlobalUserID).AsEnumerable
+                                                       Where lo_inoutlook.Contains(lo_row("sync_id_outlook").ToString) Select ls_id = lo_row("event_id").ToString)
+            Dim ldt_events As DataTable = clsElriTecHelper.gf_GetEvents(gf_GetLastSyncDate(OlItemType.olAppointmentItem), GlobalUserID, ls_insync)
+            Dim lo_series As New List(Of String)
+            For li_index As Integer = 0 To ldt_events.Rows.Count - 1
+                AOOutlookSyncInPrograss.Invoke("Syncing events", ldt_events.Rows.Count, li_index + 1)
+                Dim ls_recid As String = ldt_events.Rows(li_index)("event_recurrence_id").ToString
+                ' A series is one Outlook item, synced with the first of its events.
+                If ls_recid <> "" AndAlso lo_series.Contains(ls_recid) Then Continue For
+                lo_series.Add(ls_recid)
+                Try
+                    lf_SyncEvent(ldt_events.Rows(li_index))
+                Catch ex As Exception
+                    OnAOOutlookErrorEvnt.Invoke("gf_SyncEvents: event " & gi_ItemID, New AOOutlookErrArgs(ex.ToString))
+                End Try
+            Next
+
+            If TwoWaySync Then
+                ' An Outlook item is new unless its OUTLOOKID is recorded for the user;
+                ' gf_GetNewAppointments takes the EntryIDs of the recorded ones.
+                Dim ldt_synced As DataTable = clsElriTecHelper.gf_GetSyncedRecords("user_sync_event", GlobalUserID)
+                Dim lo_syncedids As List(Of String) = (From lo_row In ldt_synced.AsEnumerable Select ls_id = lo_row("sync_id_outlook").ToString).ToList
+                Dim lo_entryids As List(Of String) = (From t In gf_GetArchiFolder(OlItemType.olAppointmentItem).Items
+                                                      Where t.UserProperties("OUTLOOKID") IsNot Nothing AndAlso lo_syncedids.Contains(t.UserProperties("OUTLOOKID").Value.ToString)
+                                                      Select CStr(t.EntryID)).ToList
+                GlobalUserContactID = clsElriTecHelper.gf_GetContactIDByUserID(GlobalUserID)
+                Dim ls_username As String = clsElriTecHelper.gf_GetUserNameByID(GlobalUserID)
+                For Each lo_apt As AppointmentItem In clsOutlookHelper.gf_GetNewAppointments(lo_entryids)
+                    Dim lo_recid As Guid = Guid.NewGuid
+                    If lo_apt.IsRecurring Then lf_SaveReccurringPattern(lo_apt, lo_recid, True)
+                    lf_SaveAppointment(lo_apt, ls_username, GlobalUserID, lo_recid, lo_apt.IsRecurring)
+                Next
+                Dim lo_tasks As List(Of TaskItem) = (From t In gf_GetArchiFolder(OlItemType.olTaskItem).Items Select CType(t, TaskItem)).ToList
+                For Each lo_task As TaskItem In clsContactHelper.lf_GetNewOutlookATaskList(lo_tasks, String.Join(",", From lo_row In ldt_synced.AsEnumerable Select ls_id = lo_row("event_id").ToString))
+                    lf_SaveTask(lo_task)
+                Next
+            End If
+
+            gf_DeleteSyncDeletedItem(OlItemType.olAppointmentItem)
+            gf_SetLastSyncDate(OlItemType.olAppointmentItem, Date.Now)
+        Catch ex As Exception
+            OnAOOutlookErrorEvnt.Invoke("gf_SyncEvents", New AOOutlookErrArgs(ex.ToString))
+        End Try
+        gb_syncprocess = False
+    End Sub
+
+    ''' <summary>
+    ''' Puts one ElriTec event (a row of gf_GetEvents or gf_GetEventDetailByID) into Outlook: a to-do
+    ''' as a task, another type as an appointment, a recurring event as its series. The side modified
+    ''' last wins (go_RecordPr); when it is Outlook, ElriTec is updated from the item. Returns the item,
+    ''' with go_ItemType, go_Task or go_Appointment and gi_ItemID set to it.
+    ''' </summary>
+    Private Shared Function lf_SyncEvent(ByVal lo_row As DataRow) As Object
+        gi_ItemID = lo_row("event_id")
+        Dim ls_outlookid As String = clsElriTecHelper.gf_GetOutlookEntryID(gi_ItemID, "user_sync_event")
+        Dim ls_recid As String = lo_row("event_recurrence_id").ToString
+        ' The same "[number][name]:title" subject as CreateRecurringAppointment writes.
+        Dim ls_subject As String = lo_row("name").ToString
+        If Not String.IsNullOrEmpty(lo_row("project_number").ToString) Then ls_subject = "[" & lo_row("project_number").ToString & "][" & lo_row("project_name").ToString & "]:" & ls_subject
+        ' With no attendees this holds one Nothing, which leaves a task's recipients as they are.
+        Dim ls_attendee() As String = clsElriTecHelper.gf_GetEventAttendees(gi_ItemID).AsEnumerable.Select(Function(ea) ea.Field(Of String)("description")).DefaultIfEmpty.ToArray
+        Dim lo_item As Object
+        If lf_GetEventType(lo_row("event_type_id").ToString) = gEventType.Todo Then
+            go_ItemType = OlItemType.olTaskItem
+            go_Task = clsOutlookHelper.gf_GetTask(ls_outlookid)
+            go_RecordPr = lf_GetApplicationRecordPriority(lo_row, go_Task.LastModificationTime)
+            If go_RecordPr = Enm_RecordPeriority.ElriTec Then lf_InitilizeTask(go_Task, ls_subject, lo_row("description").ToString, lo_row("start_datetime"), lo_row("flag_progress_done").ToString = "1",
+                                                                               lo_row("end_datetime"), "", ls_attendee, gi_ItemID, lo_row("clc_eventstatus").ToString, go_RecordPr)
+            lo_item = go_Task
+        Else
+            go_ItemType = OlItemType.olAppointmentItem
+            If String.IsNullOrEmpty(ls_recid) Then
+                go_Appointment = clsOutlookHelper.gf_GetAppointment(ls_outlookid)
+            Else
+                go_Appointment = clsOutlookHelper.gf_GetReccuringInstanceByID(ls_recid, "MASTEROUTLOOKID")
+            End If
+            go_RecordPr = If(go_Appointment Is Nothing, Enm_RecordPeriority.ElriTec, lf_GetApplicationRecordPriority(lo_row, go_Appointment.LastModificationTime))
+            If go_RecordPr = Enm_RecordPeriority.ElriTec AndAlso String.IsNullOrEmpty(ls_recid) Then
+                lf_InitilizeAppointment(go_Appointment, lo_row("flag_all_day_event").ToString, lo_row("duration").ToString, lo_row("start_datetime"), lo_row("end_datetime"), ls_subject,
+                                        lo_row("description").ToString, String.Join(";", ls_attendee), gi_ItemID, lo_row("all_day_event").ToString, go_RecordPr)
+            ElseIf go_RecordPr = Enm_RecordPeriority.ElriTec Then
+                ' The old series' occurrences go and the series is built anew.
+                lf_DeleteReccruingApt(ls_recid, True)
+                go_Appointment = CreateRecurringAppointment(lo_row)
+                lf_SetObjectProperties(go_Appointment, "MASTEROUTLOOKID", ls_recid)
+            ElseIf go_RecordPr = Enm_RecordPeriority.Outlook AndAlso Not String.IsNullOrEmpty(ls_recid) Then
+                ' lo_pattern goes in as Outlook's pattern and comes back as ElriTec's; the
+                ' recurrence row is rewritten only when they differ.
+                Dim lo_pattern As RecurrencePattern = go_Appointment.GetRecurrencePattern
+                CreateRecurringAppointment(lo_row, False, lo_pattern)
+                If Not lf_CompareReccuringPattern(lo_pattern, go_Appointment.GetRecurrencePattern) Then lf_SaveReccurringPattern(go_Appointment, Guid.Parse(ls_recid), False)
+            End If
+            lo_item = go_Appointment
+        End If
+        If go_RecordPr = Enm_RecordPeriority.Outlook Then
+            lf_ItemSaved(False)
+        ElseIf go_RecordPr = Enm_RecordPeriority.ElriTec Then
+            lf_LinkEvent(lo_item)
+        End If
+        Return lo_item
+    End Function
+
+    ''' <summary>
+    ''' Tags the item of event gi_ItemID (OUTLOOKID, ArchiID, Type, ArchiOS), saves it and records
+    ''' the link in user_sync_event.
+    ''' </summary>
+    Private Shared Sub lf_LinkEvent(ByVal lo_item As Object)
+        ls_OutlookID = lf_GetOutlookID(lo_item, gi_ItemID.ToString, True)
+        lf_SetObjectProperties(lo_item, "OUTLOOKID", ls_OutlookID)
+        lf_SetObjectProperties(lo_item, "ArchiID", gi_ItemID.ToString)
+        lf_SetObjectProperties(lo_item, "Type", "OLD")
+        lf_SetObjectProperties(lo_item, "ArchiOS", "SAVE")
+        lo_item.Save()
+        clsElriTecHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, gi_ItemID, GlobalOlClientID, ls_OutlookID, "user_sync_event", True)
+    End Sub
+
+    ''' <summary>
+    ''' A task made in Outlook becomes a to-do: the event row is made, filled from the task by
+    ''' lf_ItemSaved as in any sync pass, and linked.
+    ''' </summary>
+    Private Shared Sub lf_SaveTask(ByVal lo_task As TaskItem)
+        gi_ItemID = clsElriTecHelper.gf_GetNewTableID("event", "event_id")
+        ' 00000002 is the type id that lf_GetEventType reads as a to-do.
+        clsElriTecHelper.gf_CreateNewEvent("", "", gi_ItemID, lo_task.Subject, lo_task.Body, New Guid("00000002-0000-0000-0000-000000000000"), lo_task.StartDate, lo_task.StartDate,
+                                           lo_task.DueDate, lo_task.CreationTime, GlobalUserID, "", lo_task.Complete, False, True)
+        clsElriTecHelper.gf_CreateUserSyncEventEntry(Guid.NewGuid, GlobalUserID, gi_ItemID, 1)
+        go_ItemType = OlItemType.olTaskItem
+        go_Task = lo_task
+        lf_ItemSaved(False)
+        lf_LinkEvent(lo_task)
+    End Sub
+
+    ''' <summary>
+    ''' Writes an Outlook series' pattern, mapped back by lf_SetReccurringPattern, as ElriTec's
+    ''' recurrence row recid: a new row or the existing one. An open-ended series gets range type 1,
+    ''' any other type 2 with its count.
+    ''' </summary>
+    Private Shared Sub lf_SaveReccurringPattern(ByVal _app As AppointmentItem, ByVal recid As Guid, ByVal isNew As Boolean)
+        Dim li_patterntype, li_qualifier As Integer
+        Dim ls_pattern As String = String.Empty, ls_days As String = String.Empty
+        Dim lo_pattern As RecurrencePattern = _app.GetRecurrencePattern
+        lf_SetReccurringPattern(li_patterntype, ls_pattern, ls_days, li_qualifier, lo_pattern)
+        With lo_pattern
+            Dim ld_start As Date = .PatternStartDate.Date + .StartTime.TimeOfDay
+            Dim ld_stop As Date = .PatternEndDate.Date + .EndTime.TimeOfDay
+            If isNew Then
+                clsElriTecHelper.gf_CreateReccurrenceEntry(_app.LastModificationTime, recid, ls_pattern, li_patterntype, .Interval, ls_days, ld_start, ld_stop, If(.NoEndDate, 1, 2),
+                                                           .Occurrences, .PatternEndDate, li_qualifier, .DayOfMonth, .MonthOfYear)
+            Else
+                clsElriTecHelper.gf_UpdateReccruingMaster(_app.LastModificationTime, recid, ls_pattern, li_patterntype, .Interval, ls_days, ld_start, ld_stop, If(.NoEndDate, 1, 2),
+                                                          .Occurrences, .PatternEndDate, li_qualifier, .DayOfMonth, .MonthOfYear)
+            End If
+        End With
     End Sub
 
 

@@ -73,4 +73,19 @@ Public MustInherit Class TestBase
     Protected Function Outlook() As Microsoft.Office.Interop.Outlook.NameSpace
         Return gf_OutLookApplication.GetNamespace("MAPI")
     End Function
+
+    ''' <summary>Acts as the user on the next inspector that opens: act gets its item, then the named buttons (Save, Close, Send) are clicked.</summary>
+    Protected Shared Sub OnInspector(ByVal act As Action(Of Object), ParamArray buttons() As String)
+        Dim t As New System.Windows.Forms.Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               Dim f = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).FirstOrDefault(Function(x) x.Controls.OfType(Of System.Windows.Forms.PropertyGrid).Any)
+                               If f Is Nothing Then Return
+                               t.Stop()
+                               act(f.Controls.OfType(Of System.Windows.Forms.PropertyGrid).First.SelectedObject)
+                               For Each b In buttons
+                                   f.Controls.OfType(Of System.Windows.Forms.FlowLayoutPanel).First.Controls.OfType(Of System.Windows.Forms.Button).First(Function(x) x.Text.Replace("&", "") = b).PerformClick()
+                               Next
+                           End Sub
+        t.Start()
+    End Sub
 End Class

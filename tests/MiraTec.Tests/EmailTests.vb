@@ -1,0 +1,219 @@
+Imports Ol = Microsoft.Office.Interop.Outlook
+
+''' <summary>
+''' EMAIL ADD, EMAIL SYNC and EMAIL VIEW as the ElriTec application starts them, and the rules they
+''' rest on: the folder an email goes to, folder paths, project folder names, attachment names.
+''' </summary>
+Public Class EmailTests
+    Inherits TestBase
+
+    Private ReadOnly R As String = Guid.NewGuid.ToString("N").Substring(0, 6)
+    Private ReadOnly AppDir As String = IO.Path.GetDirectoryName(GetType(clsEmail).Assembly.Location)
+
+    Private Sub RunMain(ByVal ParamArray job() As String)
+        MiraTecTool.MainModule.Main(job.Concat({ElriTecConnectionString.Replace("Provider=SQLOLEDB.1;", "").Replace(" ", ".|"), UserID.ToString, "1", "0", ""}).ToArray)
+    End Sub
+
+    Private Shared Function NewProject(ByVal number As String, ByVal name As String) As Guid
+        Dim id = Guid.NewGuid
+        Exec("insert into project (project_id, project_number, project_name, clc_project_name_full, folder) values (@p0, @p1, @p2, @p3, @p4)", id, number, name, number & ": " & name, "F" & number)
+        Return id
+    End Function
+
+    Private Shared Function NewContact(ByVal first As String, ByVal last As String, Optional ByVal company As String = "", Optional ByVal address As String = "") As Guid
+        Dim id = Guid.NewGuid
+        Exec("insert into contact (contact_id, first_name, last_name, company_name, clc_flag_active, clc_flag_sync) values (@p0, @p1, @p2, @p3, 1, 1)", id, first, last, company)
+        Exec("insert into communications (communication_id, description, contact_id, system_type_id) values (@p0, @p1, @p2, 4)", Guid.NewGuid, address, id)
+        Return id
+    End Function
+
+    ''' <summary>An ElriTec email whose document has the same id, linked to the project and contacts given (the first contact as default).</summary>
+    Private Shared Function NewEmail(ByVal subject As String, ByVal projectID As Guid, ByVal ParamArray contactIDs() As Guid) As Guid
+        Dim id = Guid.NewGuid
+        Exec("insert into document (document_id, title, description) values (@p0, @p1, '')", id, subject)
+        Exec("insert into email (email_id, document_id, email_subject, email_text_body, email_to) values (@p0, @p0, @p1, 'Body', 'old@example.com')", id, subject)
+        If projectID <> Guid.Empty Then Exec("insert into document_project (document_project_id, document_id, project_id) values (@p0, @p1, @p2)", Guid.NewGuid, id, projectID)
+        For i = 0 To contactIDs.Length - 1
+            Exec("insert into document_contact (document_contact_id, document_id, contact_id, is_default_contact) values (@p0, @p1, @p2, @p3)", Guid.NewGuid, id, contactIDs(i), If(i = 0, 1, 0))
+        Next
+        Return id
+    End Function
+
+    Private Shared Function MailFolder(ByVal category As String, ByVal name As String) As Ol.MAPIFolder
+        Dim f As Ol.MAPIFolder = gf_GetArchiFolder(Ol.OlItemType.olMailItem)
+        For Each n In {category, name}
+            f = If(f.Folders.Cast(Of Ol.MAPIFolder).FirstOrDefault(Function(x) x.Name = n), f.Folders.Add(n))
+        Next
+        Return f
+    End Function
+
+    ''' <summary>A mail the user files into an ElriTec mail folder, with attachments made from the names given.</summary>
+    Private Function PutMail(ByVal category As String, ByVal folder As String, ByVal subject As String, ByVal outlookID As String, ByVal ParamArray files() As String) As Ol.MailItem
+        Dim mail As Ol.MailItem = MailFolder(category, folder).Items.Add(Ol.OlItemType.olMailItem)
+        mail.Subject = subject
+        mail.To = "someone@example.com"
+        If outlookID IsNot Nothing Then lf_SetObjectProperties(mail, "OUTLOOKID", outlookID)
+        For Each file In files
+            Dim path = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath, "mail-" & R)).FullName, file)
+            IO.File.WriteAllText(path, file)
+            mail.Attachments.Add(path)
+        Next
+        mail.Save()
+        Return mail
+    End Function
+
+    Private Function Uploaded(ByVal emailID As Object, ByVal file As String) As Boolean
+        Return IO.File.Exists(AppDir & "\EmailAttachments\FilestoUpload\EmailID_" & emailID.ToString & "\" & file)
+    End Function
+
+    Private Shared Function AttachmentNames(ByVal emailID As Object) As String()
+        Return Exec("select filename_original from email_attachment where email_id=@p0 order by filename_original", emailID.ToString).Rows.Cast(Of DataRow).Select(Function(x) x(0).ToString).ToArray
+    End Function
+
+    <Fact>
+    Public Sub EmailAdd_OpensTheMailInItsProjectFolderAndSavingItWritesItBack()
+        Dim annID = NewContact("Ann", "Lee" & R, "", "ann" & R & "@example.com")
+        Dim id = NewEmail("Offer " & R, NewProject("A" & R, "Library"))
+        Exec("update user_sync_options set flag_upload_attachment_on_server=1 where user_id=@p0", UserID)
+        Dim downloaded = AppDir & "\EmailAttachments\DownloadedFiles"
+        IO.Directory.CreateDirectory(downloaded)
+        IO.File.WriteAllText(downloaded & "\plan.txt", "from ElriTec")
+        Dim note = IO.Path.Combine(IO.Path.GetTempPath, "note-" & R & ".txt")
+        IO.File.WriteAllText(note, "added by the user")
+        OnInspector(Sub(item)
+                        item.Subject = "Offer " & R & " v2"
+                        item.To = "ann" & R & "@example.com"
+                        item.Attachments.Add(note)
+                    End Sub, "Save", "Close")
+        Try
+            RunMain("EMAIL", "ADD", id.ToString)
+        Finally
+            IO.Directory.Delete(downloaded, True)
+        End Try
+
+        Dim mail As Ol.MailItem = clsEmail.GetFolderByPath("\Project eMails\A" & R & ": Library").Items.Cast(Of Ol.MailItem).Single
+        Assert.Equal(id.ToString, mail.UserProperties("OUTLOOKID").Value)
+        Assert.Equal({"plan.txt", "note-" & R & ".txt"}, mail.Attachments.Cast(Of Ol.Attachment).Select(Function(a) a.FileName))
+        Dim row = Exec("select e.email_subject, e.email_path, d.title from email e join document d on d.document_id=e.document_id where e.email_id=@p0", id).Rows(0)
+        Assert.Equal({"Offer " & R & " v2", mail.Parent.FolderPath, "Offer " & R & " v2"}, row.ItemArray)
+        Assert.Equal(1, Exec("select 1 from document_contact where document_id=@p0 and contact_id=@p1", id, annID).Rows.Count)
+        Assert.Equal({"note-" & R & ".txt"}, AttachmentNames(id))
+        Assert.True(Uploaded(id, "note-" & R & ".txt"))
+        Assert.Equal(id.ToString, Exec("select sync_id_outlook from user_sync_email where user_id=@p0 and email_id=@p1", UserID, id).Rows(0)(0))
+        Assert.Empty(Errors)
+    End Sub
+
+    <Fact>
+    Public Sub EmailSync_TakesNewMailsOfProjectAndContactFoldersWithTheirAttachmentsOnce()
+        Dim projectID = NewProject("S" & R, "Library")
+        Dim annID = NewContact("Ann", "Lee" & R)
+        Exec("update user_sync_options set flag_upload_attachment_on_server=1 where user_id=@p0", UserID)
+        Dim projectMail = PutMail("Project eMails", "S" & R & ": Library", "Plan " & R, Nothing, "plan.txt")
+        Dim contactMail = PutMail("Contact eMails", "Lee" & R & ", Ann", "Hello " & R, Nothing, "hello.txt")
+
+        RunMain("EMAIL", "SYNC", "")
+        RunMain("EMAIL", "SYNC", "")
+
+        Dim project = Assert.Single(Exec("select e.email_id, e.email_subject, e.clc_project_name from email e join document_project dp on dp.document_id=e.document_id where dp.project_id=@p0", projectID).Rows)
+        Assert.Equal({"Plan " & R, "Library"}, {project(1).ToString, project(2).ToString})
+        Dim contact = Assert.Single(Exec("select e.email_id, e.email_subject, dc.is_default_contact from email e join document_contact dc on dc.document_id=e.document_id where dc.contact_id=@p0", annID).Rows)
+        Assert.Equal({"Hello " & R, "1"}, {contact(1).ToString, contact(2).ToString})
+        For Each pair In {({project(0), projectMail, "plan.txt"}), ({contact(0), contactMail, "hello.txt"})}
+            Assert.Equal({pair(2)}, AttachmentNames(pair(0)))
+            Assert.True(Uploaded(pair(0), pair(2)))
+            Assert.Equal(pair(1).UserProperties("OUTLOOKID").Value, Exec("select sync_id_outlook from user_sync_email where user_id=@p0 and email_id=@p1", UserID, pair(0)).Rows(0)(0))
+        Next
+        Assert.Equal(2, Exec("select 1 from document_contact dc join contact c on c.contact_id=dc.contact_id where c.user_id=@p0", UserID).Rows.Count)
+        Assert.Empty(Errors)
+    End Sub
+
+    <Fact>
+    Public Sub EmailView_OpensTheMailFoundByItsStoredFolderPathAndOutlookID()
+        PutMail("Contact eMails", "View" & R, "Other " & R, "x_" & R)
+        Dim wanted = PutMail("Contact eMails", "View" & R, "Wanted " & R, "y_" & R)
+        Dim id = NewEmail("Wanted " & R, Guid.Empty)
+        Exec("update email set email_path=@p0 where email_id=@p1", wanted.Parent.FolderPath, id)
+        Exec("insert into user_sync_email (user_sync_email_id, user_id, email_id, sync_id_outlook) values (@p0, @p1, @p2, @p3)", Guid.NewGuid, UserID, id, "y_" & R)
+        Dim opened As String = Nothing
+        OnInspector(Sub(item) opened = item.Subject, "Close")
+
+        RunMain("EMAIL", "VIEW", id.ToString)
+
+        Assert.Equal("Wanted " & R, opened)
+        Assert.Empty(Errors)
+    End Sub
+
+    <Fact>
+    Public Sub ContactEventEmailSync_RunsTheThreeSyncsInOneStart()
+        RunMain("CONTACT;EVENT;EMAIL", "SYNC", "")
+
+        Assert.DoesNotContain(DBNull.Value, Exec("select last_sync_contacts, last_sync_events, last_sync_emails from user_sync_options where user_id=@p0", UserID).Rows(0).ItemArray)
+        Assert.Empty(Errors)
+    End Sub
+
+    <Fact>
+    Public Sub GetMailFolder_TakesTheProjectThenTheDefaultContactByCompanyOrNameElseGeneral()
+        Dim annID = NewContact("Ann", "Lee" & R)
+        Dim acmeID = NewContact("Bo", "Kim" & R, "Acme" & R)
+        Dim isProject As Boolean
+        Dim folderOf = Function(id As Guid) clsEmail.gf_GetMailFolder(id, "", isProject).FolderPath.Replace("\\Personal Folders\ElriTec\", "")
+
+        Assert.Equal("Project eMails\P" & R & ": Hall", folderOf(NewEmail("p", NewProject("P" & R, "Hall"), acmeID)))
+        Assert.True(isProject)
+        isProject = False
+        Assert.Equal("Contact eMails\Lee" & R & ", Ann", folderOf(NewEmail("c", Guid.Empty, annID, acmeID)))
+        Assert.Equal("Company eMails\Acme" & R, folderOf(NewEmail("a", Guid.Empty, acmeID)))
+        Assert.Equal("General eMails\eMails", folderOf(NewEmail("g", Guid.Empty)))
+        Assert.False(isProject)
+    End Sub
+
+    <Fact>
+    Public Sub GetFolderByPath_AddsTheElriTecPrefixToRelativePathsAndGivesNothingForAMissingFolder()
+        Dim folder = MailFolder("Contact eMails", "Path" & R)
+
+        Assert.Same(folder, clsEmail.GetFolderByPath("\Contact eMails\Path" & R))
+        Assert.Same(folder, clsEmail.GetFolderByPath(folder.FolderPath))
+        Assert.Null(clsEmail.GetFolderByPath("\Contact eMails\Missing" & R))
+    End Sub
+
+    <Fact>
+    Public Sub SyncEmail_SplitsAProjectFolderNameAtItsLastColon()
+        Dim projectID = NewProject("Q:" & R, "Works")
+        PutMail("Project eMails", "Q:" & R & ": Works", "Split " & R, Nothing)
+
+        clsEmail.gf_SyncEmail()
+
+        Assert.Equal("Works", Assert.Single(Exec("select e.clc_project_name from email e join document_project dp on dp.document_id=e.document_id where dp.project_id=@p0", projectID).Rows)(0))
+    End Sub
+
+    <Fact>
+    Public Sub SyncEmail_LinksACompanyMailAlreadyInElriTecToEveryContactOfTheCompany()
+        Dim boID = NewContact("Bo", "Kim" & R, "Acme" & R)
+        Dim cyID = NewContact("Cy", "Ng" & R, "Acme" & R)
+        Dim id = NewEmail("Deal " & R, Guid.Empty, boID)
+        Exec("insert into user_sync_email (user_sync_email_id, user_id, email_id, sync_id_outlook) values (@p0, @p1, @p2, @p3)", Guid.NewGuid, UserID, id, "z_" & R)
+        PutMail("Company eMails", "Acme" & R, "Deal " & R, "z_" & R)
+
+        clsEmail.gf_SyncEmail()
+
+        Assert.Single(Exec("select 1 from document_contact where document_id=@p0 and contact_id=@p1", id, cyID).Rows)
+        Assert.Single(Exec("select 1 from email where email_subject=@p0", "Deal " & R).Rows)
+    End Sub
+
+    <Fact>
+    Public Sub SyncEmail_SkipsAnAttachmentWhoseNameLeavesTheUploadFolder()
+        Dim annID = NewContact("Ann", "Lee" & R)
+        Exec("update user_sync_options set flag_upload_attachment_on_server=1 where user_id=@p0", UserID)
+        Dim mail = PutMail("Contact eMails", "Lee" & R & ", Ann", "Files " & R, Nothing, "ok.txt", "evil.txt")
+        ' Outlook keeps an attachment's name as the sender gave it; the stand-in takes it from the file.
+        GetType(Ol.Attachment).GetField("_FileName", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(mail.Attachments(2), "..\evil-" & R & ".txt")
+        mail.Save()
+
+        clsEmail.gf_SyncEmail()
+
+        Dim id = Exec("select e.email_id from email e join document_contact dc on dc.document_id=e.document_id where dc.contact_id=@p0", annID).Rows(0)(0)
+        Assert.Equal({"ok.txt"}, AttachmentNames(id))
+        Assert.True(Uploaded(id, "ok.txt"))
+        Assert.False(IO.File.Exists(AppDir & "\EmailAttachments\FilestoUpload\evil-" & R & ".txt"))
+    End Sub
+End Class
