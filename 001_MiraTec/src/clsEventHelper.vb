@@ -411,9 +411,8 @@ Public Class clsEventHelper
 
                 ''setting weekMask 
                 Dim days_of_Week = (la_eventFrequency.Rows(0).Item("days_of_week").ToString)
-                ' Environment.NewLine on Windows is CR LF, so this takes the LF alone;
-                ' days_of_week holds one day code per line.
-                Dim seperateor As Char = Environment.NewLine.Substring(1)
+                ' days_of_week holds one day code per line, LF-separated.
+                Dim seperateor As Char = vbLf
                 ' An empty day list becomes code 0, which gives a Sunday-only mask.
                 If String.IsNullOrEmpty(days_of_Week) Then
                     days_of_Week = "0"
@@ -804,7 +803,7 @@ Public Class clsEventHelper
         Dim sDay As Char() = lsDayString.ToCharArray()
         Array.Reverse(sDay)
         lsDayString = New String(sDay)
-        Dim seperateor As Char = Environment.NewLine.Substring(1)
+        Dim seperateor As Char = vbLf
         lsDayString = lsDayString.Replace(",", seperateor)
         ' The reversed text begins with a separator left over from the trailing comma, and this
         ' drops it.

@@ -151,8 +151,10 @@ Namespace Microsoft.Office.Interop.Outlook
             {3, "Deleted Items"}, {4, "Outbox"}, {11, "Journal"}, {12, "Notes"}}
 
         Friend Shared Sub Open()
-            If Root IsNot Nothing Then Return
-            Path = Environment.GetEnvironmentVariable("MIRATEC_OUTLOOK_STORE")
+            ' A process keeps its store, unless MIRATEC_OUTLOOK_STORE names another file (a new test).
+            Dim p As String = Environment.GetEnvironmentVariable("MIRATEC_OUTLOOK_STORE")
+            If Root IsNot Nothing AndAlso (String.IsNullOrEmpty(p) OrElse p = Path) Then Return
+            Path = p
             If String.IsNullOrEmpty(Path) Then Path = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "OutlookStandIn", "store.xml")
             Session = New [NameSpace]
             Root = New Folders(Session)
