@@ -96,11 +96,6 @@ Module MainModule
 
             clsAOGeneral.gsElriTecConnectionString = clsAOGeneral.gsElriTecConnectionString.Replace(".|", " ")
             clsAOGeneral.gsElriTecConnectionString = "Provider=SQLOLEDB.1;" & clsAOGeneral.gsElriTecConnectionString
-            clsAOGeneral.gf_SetBaseFolder()
-            gs_AppName = clsAOGeneral.gs_AppName
-
-            clsAOGeneral.gf_SetServerTimeDiff()
-
 #Region " Get the Connection string "
             Dim ls_Serverip As String = String.Empty
             Dim rkey As Microsoft.Win32.RegistryKey = Nothing
@@ -127,6 +122,11 @@ Module MainModule
             End If
 
 #End Region
+            ' The database is first used here, once the registry has had its say on the server.
+            clsAOGeneral.gf_SetBaseFolder()
+            gs_AppName = clsAOGeneral.gs_AppName
+
+            clsAOGeneral.gf_SetServerTimeDiff()
 
             If lo_op = Operation.Sync AndAlso itemType.Contains(";") Then
                 Dim ls() As String = itemType.Split(";")

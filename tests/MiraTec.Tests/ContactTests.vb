@@ -143,13 +143,15 @@ Public Class ContactTests
     End Sub
 
     <Fact>
-    Public Sub Rules_OneWaySync_LeavesNewOutlookContactsOutOfElriTec()
+    Public Sub Rules_OneWaySync_LeavesNewOutlookContactsOutOfElriTec_WithTheProgressWindowShown()
         Dim lo_id As Guid = NewContact("Ida", "Imhof", "ida@imhof.ch")
         Dim ls_last As String = NewOutlookContact("Jon")
 
-        clsContactHelper.gf_SyncContacts(False)
+        MiraTecTool.MainModule.Main({"CONTACT", "SYNC", "", ElriTecConnectionString.Replace("Provider=SQLOLEDB.1;", "").Replace(" ", ".|"), UserID.ToString, "1", "-1", ""})
 
         Assert.NotNull(LinkedItem(lo_id))
+        Assert.True(MiraTecTool.MainModule.gf_SyncPrograssForm.Visible)
+        Assert.Equal("ElriTec Outlook Sync Tool Progress", MiraTecTool.MainModule.gf_SyncPrograssForm.Text)
         Assert.Empty(Exec("select 1 from contact where last_name = @p0", ls_last).Rows)
         Assert.Empty(Errors)
     End Sub
