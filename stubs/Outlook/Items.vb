@@ -371,8 +371,26 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Property DLName As String
     End Class
 
-    Public Class AppointmentItem
+    ''' <summary>What appointments and tasks share: recipients and recurrence (a contact has neither).</summary>
+    Public MustInherit Class ScheduledItem
         Inherits ItemBase
+        Public ReadOnly Property Recipients As Recipients
+            Get
+                Return Rcp
+            End Get
+        End Property
+        Public ReadOnly Property IsRecurring As Boolean
+            Get
+                Return Pattern IsNot Nothing
+            End Get
+        End Property
+        Public Function GetRecurrencePattern() As RecurrencePattern
+            Return Recurrence()
+        End Function
+    End Class
+
+    Public Class AppointmentItem
+        Inherits ScheduledItem
         Private _Start As Date, _Duration As Integer = 30
 
         Friend Sub New()
@@ -427,19 +445,6 @@ Namespace Microsoft.Office.Interop.Outlook
                 Rcp.SetNames(1, value)
             End Set
         End Property
-        Public ReadOnly Property Recipients As Recipients
-            Get
-                Return Rcp
-            End Get
-        End Property
-        Public ReadOnly Property IsRecurring As Boolean
-            Get
-                Return Pattern IsNot Nothing
-            End Get
-        End Property
-        Public Function GetRecurrencePattern() As RecurrencePattern
-            Return Recurrence()
-        End Function
 
         Friend Overrides Property PStart As Date
             Get
@@ -472,7 +477,7 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class TaskItem
-        Inherits ItemBase
+        Inherits ScheduledItem
         Private _Status As OlTaskStatus
         Friend Sub New()
             MessageClass = "IPM.Task"
@@ -502,19 +507,6 @@ Namespace Microsoft.Office.Interop.Outlook
                 End If
             End Set
         End Property
-        Public ReadOnly Property Recipients As Recipients
-            Get
-                Return Rcp
-            End Get
-        End Property
-        Public ReadOnly Property IsRecurring As Boolean
-            Get
-                Return Pattern IsNot Nothing
-            End Get
-        End Property
-        Public Function GetRecurrencePattern() As RecurrencePattern
-            Return Recurrence()
-        End Function
         Friend Overrides Property PStart As Date
             Get
                 Return StartDate

@@ -32,9 +32,6 @@ Namespace Microsoft.Office.Interop.Outlook
             End If
             Return p
         End Function
-        Public Sub Remove(Index As Integer)
-            List.RemoveAt(Index - 1)
-        End Sub
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return List.ToList.GetEnumerator
         End Function
@@ -87,9 +84,6 @@ Namespace Microsoft.Office.Interop.Outlook
             List.Add(r)
             Return r
         End Function
-        Public Sub Remove(Index As Integer)
-            List.RemoveAt(Index - 1)
-        End Sub
         Public Function ResolveAll() As Boolean
             Return List.All(Function(r) r.Resolve)
         End Function
@@ -218,9 +212,6 @@ Namespace Microsoft.Office.Interop.Outlook
             List.Add(a)
             Return a
         End Function
-        Public Sub Remove(Index As Integer)
-            List.RemoveAt(Index - 1)
-        End Sub
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return List.ToList.GetEnumerator
         End Function

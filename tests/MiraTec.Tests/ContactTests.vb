@@ -84,20 +84,11 @@ Public Class ContactTests
 
     <Fact>
     Public Sub View_ContactNotInOutlook_Warns()
-        Dim ls_title As String = Nothing
-        Dim lo_timer As New System.Windows.Forms.Timer With {.Interval = 100}
-        AddHandler lo_timer.Tick, Sub()
-                                      Dim f = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).FirstOrDefault(Function(x) x.Modal)
-                                      If f Is Nothing Then Return
-                                      lo_timer.Stop()
-                                      ls_title = f.Text
-                                      f.Close()
-                                  End Sub
-        lo_timer.Start()
+        Dim ls_title As Func(Of String) = CloseNextDialog()
 
         clsContactHelper.gf_ViewContactDetail(Guid.NewGuid)
 
-        Assert.Equal(gs_MessageBoxTitle, ls_title)
+        Assert.Equal(gs_MessageBoxTitle, ls_title())
         Assert.Empty(Errors)
     End Sub
 

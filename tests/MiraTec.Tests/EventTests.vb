@@ -85,18 +85,9 @@ Public Class EventTests
         clsEventHelper.gf_ViewEventDetail(li_id)
 
         Assert.Equal("Visited " & Tag, Exec("select name from event where event_id = @p0", li_id).Rows(0)(0))
-        Dim ls_title As String = Nothing
-        Dim lo_timer As New System.Windows.Forms.Timer With {.Interval = 100}
-        AddHandler lo_timer.Tick, Sub()
-                                      Dim f = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).FirstOrDefault(Function(x) x.Modal)
-                                      If f Is Nothing Then Return
-                                      lo_timer.Stop()
-                                      ls_title = f.Text
-                                      f.Close()
-                                  End Sub
-        lo_timer.Start()
+        Dim ls_title As Func(Of String) = CloseNextDialog()
         clsEventHelper.gf_ViewEventDetail(NewEvent("Absent", 3))
-        Assert.Equal(gs_MessageBoxTitle, ls_title)
+        Assert.Equal(gs_MessageBoxTitle, ls_title())
         Assert.Empty(Errors)
     End Sub
 

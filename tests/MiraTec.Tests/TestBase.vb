@@ -88,4 +88,19 @@ Public MustInherit Class TestBase
                            End Sub
         t.Start()
     End Sub
+
+    ''' <summary>Closes the next modal dialog that opens; the function gives its caption once it has been closed.</summary>
+    Protected Shared Function CloseNextDialog() As Func(Of String)
+        Dim ls_title As String = Nothing
+        Dim t As New System.Windows.Forms.Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               Dim f = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).FirstOrDefault(Function(x) x.Modal)
+                               If f Is Nothing Then Return
+                               t.Stop()
+                               ls_title = f.Text
+                               f.Close()
+                           End Sub
+        t.Start()
+        Return Function() ls_title
+    End Function
 End Class
