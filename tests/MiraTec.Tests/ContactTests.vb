@@ -6,12 +6,6 @@ Imports Microsoft.Office.Interop.Outlook
 Public Class ContactTests
     Inherits TestBase
 
-    Public Sub New()
-        ' No usable server time: ElriTec dates are compared unshifted (an earlier test may have set an offset).
-        gs_ServerTimeZoneInfo = "-"
-        gf_SetServerTimeDiff()
-    End Sub
-
     <Fact>
     Public Sub Sync_TwoWay_SendsElriTecContactsAndTakesInNewOutlookContacts()
         Dim lo_id As Guid = NewContact("Bob", "Berg", "bob@berg.ch")

@@ -9,12 +9,6 @@ Public Class EventTests
     Private Shared ReadOnly Start As Date = #12/14/2026 9:00:00 AM# ' a Monday
     Private ReadOnly Tag As String = Guid.NewGuid.ToString.Substring(0, 8)
 
-    Public Sub New()
-        ' No usable server time: ElriTec dates are compared unshifted (an earlier test may have set an offset).
-        gs_ServerTimeZoneInfo = "-"
-        gf_SetServerTimeDiff()
-    End Sub
-
     <Fact>
     Public Sub Sync_OneWayThenTwoWay_CarriesEventsAndChangesBothWays()
         Dim lo_contact As Guid = Guid.NewGuid

@@ -44,6 +44,9 @@ Public MustInherit Class TestBase
         ls_OutlookApp = Nothing
         GlobalUserID = UserID
         GlobalOlClientID = 1
+        ' No usable server time: ElriTec dates are compared unshifted (an earlier test may have set an offset).
+        gs_ServerTimeZoneInfo = "-"
+        gf_SetServerTimeDiff()
         Dim optionsID As Guid = Guid.NewGuid
         Exec("insert into user_sync_options (user_sync_options_id, user_id, outlook_folder, email_signature_type, email_signature, flag_upload_attachment_on_server) values (@p0, @p1, 'Personal Folders', 'TEXT', '', 0)", optionsID, UserID)
         Exec("insert into user_table (user_id, user_sync_options_id, clc_user_name, contact_id) values (@p0, @p1, 'tester', @p2)", UserID, optionsID, UserContactID)
