@@ -26,6 +26,8 @@ Public Class clsAOGeneral
     Protected Shared go_Task As TaskItem = Nothing
 
     Protected Shared gb_syncprocess As Boolean = False
+    ''' <summary>False during a one-way sync: where Outlook's side would win (go_RecordPr), ElriTec's does.</summary>
+    Protected Shared gb_TwoWaySync As Boolean = True
 
     Protected Shared ls_OutlookApp As Application = Nothing
     Private Shared go_newmail As MailItem = Nothing

@@ -45,10 +45,11 @@ Public Class clsContactHelper
     ''' <summary>
     ''' Syncs the user's ElriTec contacts with the archive contacts folder. The ElriTec contacts that
     ''' changed since the last sync, changed in Outlook or are not in Outlook yet are merged into
-    ''' their Outlook items. With TwoWaySync, the Outlook contacts not linked yet become ElriTec
-    ''' contacts. The deletions recorded in ElriTec are carried out first; the last sync date moves last.
+    ''' their Outlook items (one-way, ElriTec's values win). With TwoWaySync, the Outlook contacts not
+    ''' linked yet become ElriTec contacts. The deletions recorded in ElriTec are carried out first; the last sync date moves last.
     ''' </summary>
     Public Shared Sub gf_SyncContacts(ByVal TwoWaySync As Boolean)
+        gb_TwoWaySync = TwoWaySync
         Try
             ' Contacts deleted in ElriTec go first, so that two-way sync does not take them back in.
             gf_DeleteSyncDeletedItem(Outlook.OlItemType.olContactItem)
@@ -95,6 +96,7 @@ Public Class clsContactHelper
         Catch ex As Exception
             OnAOOutlookErrorEvnt.Invoke("gf_SyncContacts", New AOOutlookErrArgs(ex.ToString))
         End Try
+        gb_TwoWaySync = True
     End Sub
 
     ''' <summary>
@@ -222,6 +224,7 @@ Public Class clsContactHelper
             lf_SetObjectProperties(lo_ocontact, "ArchiOS", "SAVE")
         Else
             go_RecordPr = lf_GetApplicationRecordPriority(AOContact.modify_date, lo_ocontact.LastModificationTime)
+            If Not gb_TwoWaySync AndAlso go_RecordPr = Enm_RecordPeriority.Outlook Then go_RecordPr = Enm_RecordPeriority.ElriTec
             ' None returns the linked item as it is, with no merge and no change to AOContact.
             If go_RecordPr = Enm_RecordPeriority.None Then
                 Return lo_ocontact

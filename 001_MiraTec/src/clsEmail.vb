@@ -448,7 +448,7 @@ L0:
             ' The email record is written with status "Sent". The document and recipient links are
             ' updated only when li_EmailDocID is set.
             If Not go_newmail.Saved Then
-                clsElriTecHelper.gf_UpdateEmailByID(li_currentemilid, go_newmail.BCC, go_newmail.CC, go_newmail.SentOnBehalfOfName, go_newmail.Subject, go_newmail.Body, go_newmail.To, go_newmail.HTMLBody, "Sent", go_newmail.LastModificationTime, EmailFolderPaht)
+                clsElriTecHelper.gf_UpdateEmailByID(li_currentemilid, go_newmail.BCC, go_newmail.CC, go_newmail.SentOnBehalfOfName, go_newmail.Subject, go_newmail.Body, go_newmail.To, go_newmail.HTMLBody, "Sent", Date.Now, EmailFolderPaht)
                 If li_EmailDocID.ToString <> Guid.Empty.ToString Then
                     clsElriTecHelper.gf_UpdateDocumentDescByID(li_EmailDocID, go_newmail.Subject, go_newmail.Body)
                     lf_CreateMailRecipients(go_newmail, li_EmailDocID)
@@ -622,9 +622,12 @@ L0:
         Dim Defaultconatct As Guid = clsElriTecHelper.gf_GetContactIDByUserID(clsAOGeneral.GlobalUserID)
         For Each li_folder As clsEmailSyncHelper In lc_OULmailCollection
             Try
-                ' This is reset for every folder so that a contact from the previous folder is not
-                ' marked as the default link.
+                ' These are reset for every folder so that a contact or a project's values from the
+                ' previous folder do not carry into this one.
                 container_contactid = Guid.Empty 'In Case of Project Email with multiple user
+                ls_filestroage = Nothing
+                ls_ProjectCover = Nothing
+                ls_projectFullname = Nothing
                 clsAOGeneral.AOOutlookSyncInPrograss.Invoke(("Checking  " + li_folder.BaseFolder + " for new emails "), li_folder.EamilCollection.Count, pos)
                 pos = pos + 1
                 current = Guid.Empty

@@ -67,12 +67,16 @@ Public Class clsEventHelper
 
     ''' <summary>
     ''' EVENT SYNC: the user's ElriTec events into the ElriTec Calendar and Tasks folders
-    ''' (lf_SyncEvent); with TwoWaySync, the appointments and tasks made in Outlook become ElriTec
-    ''' events. Then the items of events deleted in ElriTec go, and the sync date is set.
+    ''' (lf_SyncEvent), after the items of events deleted in ElriTec have gone; with TwoWaySync, the
+    ''' appointments and tasks made in Outlook become ElriTec events, and edits made in Outlook are
+    ''' taken in (one-way, ElriTec's values go to the items). Then the sync date is set.
     ''' </summary>
     Public Shared Sub gf_SyncEvents(ByVal TwoWaySync As Boolean)
         Try
             gb_syncprocess = True
+            gb_TwoWaySync = TwoWaySync
+            ' Items of events deleted in ElriTec go first, so that two-way sync does not take them back in.
+            gf_DeleteSyncDeletedItem(OlItemType.olAppointmentItem)
             Dim lo_inoutlook As List(Of String) = clsOutlookHelper.gf_GetSynedIDlist(OlItemType.olAppointmentItem)
             lo_inoutlook.AddRange(clsOutlookHelper.gf_GetSynedIDlist(OlItemType.olTaskItem))
             ' Events whose item Outlook holds are passed as already synced.
@@ -114,18 +118,18 @@ Public Class clsEventHelper
                 Next
             End If
 
-            gf_DeleteSyncDeletedItem(OlItemType.olAppointmentItem)
             gf_SetLastSyncDate(OlItemType.olAppointmentItem, Date.Now)
         Catch ex As Exception
             OnAOOutlookErrorEvnt.Invoke("gf_SyncEvents", New AOOutlookErrArgs(ex.ToString))
         End Try
         gb_syncprocess = False
+        gb_TwoWaySync = True
     End Sub
 
     ''' <summary>
     ''' Puts one ElriTec event (a row of gf_GetEvents or gf_GetEventDetailByID) into Outlook: a to-do
     ''' as a task, another type as an appointment, a recurring event as its series. The side modified
-    ''' last wins (go_RecordPr); when it is Outlook, ElriTec is updated from the item. Returns the item,
+    ''' last wins (go_RecordPr; ElriTec in a one-way sync); when it is Outlook, ElriTec is updated from the item. Returns the item,
     ''' with go_ItemType, go_Task or go_Appointment and gi_ItemID set to it.
     ''' </summary>
     Private Shared Function lf_SyncEvent(ByVal lo_row As DataRow) As Object
@@ -142,8 +146,9 @@ Public Class clsEventHelper
             go_ItemType = OlItemType.olTaskItem
             go_Task = clsOutlookHelper.gf_GetTask(ls_outlookid)
             go_RecordPr = lf_GetApplicationRecordPriority(lo_row, go_Task.LastModificationTime)
+            If Not gb_TwoWaySync AndAlso go_RecordPr = Enm_RecordPeriority.Outlook Then go_RecordPr = Enm_RecordPeriority.ElriTec
             If go_RecordPr = Enm_RecordPeriority.ElriTec Then lf_InitilizeTask(go_Task, ls_subject, lo_row("description").ToString, lo_row("start_datetime"), lo_row("flag_progress_done").ToString = "1",
-                                                                               lo_row("end_datetime"), "", ls_attendee, gi_ItemID, lo_row("clc_eventstatus").ToString, go_RecordPr)
+                                                                               lo_row.Field(Of Date?)("end_datetime"), "", ls_attendee, gi_ItemID, lo_row("clc_eventstatus").ToString, go_RecordPr)
             lo_item = go_Task
         Else
             go_ItemType = OlItemType.olAppointmentItem
@@ -153,8 +158,9 @@ Public Class clsEventHelper
                 go_Appointment = clsOutlookHelper.gf_GetReccuringInstanceByID(ls_recid, "MASTEROUTLOOKID")
             End If
             go_RecordPr = If(go_Appointment Is Nothing, Enm_RecordPeriority.ElriTec, lf_GetApplicationRecordPriority(lo_row, go_Appointment.LastModificationTime))
+            If Not gb_TwoWaySync AndAlso go_RecordPr = Enm_RecordPeriority.Outlook Then go_RecordPr = Enm_RecordPeriority.ElriTec
             If go_RecordPr = Enm_RecordPeriority.ElriTec AndAlso String.IsNullOrEmpty(ls_recid) Then
-                lf_InitilizeAppointment(go_Appointment, lo_row("flag_all_day_event").ToString, lo_row("duration").ToString, lo_row("start_datetime"), lo_row("end_datetime"), ls_subject,
+                lf_InitilizeAppointment(go_Appointment, lo_row("flag_all_day_event").ToString, lo_row("duration").ToString, lo_row("start_datetime"), lo_row.Field(Of Date?)("end_datetime"), ls_subject,
                                         lo_row("description").ToString, String.Join(";", ls_attendee), gi_ItemID, lo_row("all_day_event").ToString, go_RecordPr)
             ElseIf go_RecordPr = Enm_RecordPeriority.ElriTec Then
                 ' The old series' occurrences go and the series is built anew.

@@ -166,20 +166,21 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Public ReadOnly Property Saved As Boolean
             Get
-                Return Snap IsNot Nothing AndAlso (Master IsNot Nothing OrElse Snap = ToXml().ToString)
+                Return Snap IsNot Nothing AndAlso Snap = Store.Text(ToXml())
             End Get
         End Property
 
-        ''' <summary>Raises Write (Cancel stops the save), then stores the item in its folder.</summary>
+        ''' <summary>Raises Write (Cancel stops the save), then stores the item in its folder; an occurrence is stored as its series.</summary>
         Public Sub Save()
-            If Master IsNot Nothing Then Master.Save() : Return
             Dim cancel As Boolean
             RaiseEvent ItemWrite(cancel)
             If cancel Then Return
             Rcp.ResolveAll()
-            Stamp()
-            _LastModificationTime = Date.Now
-            Commit()
+            Dim it = If(Master, Me)
+            it.Stamp()
+            it._LastModificationTime = Date.Now
+            it.Commit()
+            If Master IsNot Nothing Then _LastModificationTime = Master.LastModificationTime : Snap = Store.Text(ToXml())
         End Sub
 
         Private Sub Stamp()
@@ -191,7 +192,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Friend Sub Commit()
             If Not Folder.List.Contains(Me) Then Folder.List.Add(Me)
-            Snap = ToXml().ToString
+            Snap = Store.Text(ToXml())
             Store.Write()
         End Sub
 
@@ -288,7 +289,7 @@ Namespace Microsoft.Office.Interop.Outlook
                 it.Pattern.Deleted.AddRange(r.Elements("deleted").Select(Function(d) Date.Parse(d.Value, CultureInfo.InvariantCulture)))
             End If
             it.Stamp()
-            it.Snap = it.ToXml.ToString
+            it.Snap = Store.Text(it.ToXml)
             Return it
         End Function
     End Class
@@ -471,6 +472,7 @@ Namespace Microsoft.Office.Interop.Outlook
                     o.Master = Me
                     o.Insp = Nothing
                     o._Start = d + _Start.TimeOfDay
+                    o.Snap = Store.Text(o.ToXml)
                     Return CObj(o)
                 End Function).ToList
         End Function

@@ -196,8 +196,17 @@ Namespace Microsoft.Office.Interop.Outlook
             Version += 1
             If Root Is Nothing OrElse Root.Count = 0 Then Return
             Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.GetFullPath(Path)))
-            Call New XDocument(New XElement("store", Root.List.Select(AddressOf FolderXml))).Save(Path)
+            File.WriteAllText(Path, Text(New XElement("store", Root.List.Select(AddressOf FolderXml))))
         End Sub
+
+        ''' <summary>The element as XML whose line ends read back as they were (a CR is written as &amp;#xD;).</summary>
+        Friend Shared Function Text(x As XElement) As String
+            Dim sb As New System.Text.StringBuilder
+            Using w = Xml.XmlWriter.Create(sb, New Xml.XmlWriterSettings With {.Indent = True, .OmitXmlDeclaration = True, .NewLineHandling = Xml.NewLineHandling.Entitize})
+                x.WriteTo(w)
+            End Using
+            Return sb.ToString
+        End Function
 
         Friend Shared Function AllItems(fs As Folders) As IEnumerable(Of ItemBase)
             Return fs.List.SelectMany(Function(f) f.List.Concat(AllItems(f.Folders)))

@@ -30,6 +30,7 @@ Public Class ContactTests
         Dim lo_changedInOutlook As Guid = NewContact("Dan", "Dorn", "dan@dorn.ch")
         Dim lo_deleted As Guid = NewContact("Hal", "Hug", "hal@hug.ch")
         clsContactHelper.gf_SyncContacts(True)
+        Restart()
         Exec("update address set city = 'Aarau' where contact_id = @p0", lo_changedInElriTec)
         Exec("update contact set modify_date = @p1 where contact_id = @p0", lo_changedInElriTec, Date.Now.AddMinutes(5))
         LinkedItem(lo_changedInOutlook).MobileTelephoneNumber = "078 9"
@@ -41,6 +42,7 @@ Public Class ContactTests
 
         Assert.Equal("Aarau", LinkedItem(lo_changedInElriTec).BusinessAddressCity)
         Assert.Contains("078 9|6", Comms(lo_changedInOutlook))
+        Assert.Equal({"1 Main St", "Suite 2"}, Exec("select address1, address2 from address where contact_id = @p0", lo_changedInOutlook).Rows(0).ItemArray)
         Assert.Null(LinkedItem(lo_deleted))
         Assert.Empty(Exec("select 1 from contact c join user_contact u on u.contact_id = c.contact_id where u.user_id = @p0 and c.first_name = 'Hal'", UserID).Rows)
         Assert.Empty(Errors)
@@ -128,7 +130,11 @@ Public Class ContactTests
     End Sub
 
     <Fact>
-    Public Sub Rules_OneWaySync_LeavesNewOutlookContactsOutOfElriTec_WithTheProgressWindowShown()
+    Public Sub Rules_OneWaySync_TakesNothingFromOutlookIntoElriTec_WithTheProgressWindowShown()
+        Dim lo_edited As Guid = NewContact("Kai", "Kuhn", "kai@kuhn.ch")
+        clsContactHelper.gf_SyncContacts(True)
+        LinkedItem(lo_edited).MobileTelephoneNumber = "078 9"
+        LinkedItem(lo_edited).Save()
         Dim lo_id As Guid = NewContact("Ida", "Imhof", "ida@imhof.ch")
         Dim ls_last As String = NewOutlookContact("Jon")
 
@@ -138,6 +144,8 @@ Public Class ContactTests
         Assert.True(MiraTecTool.MainModule.gf_SyncPrograssForm.Visible)
         Assert.Equal("ElriTec Outlook Sync Tool Progress", MiraTecTool.MainModule.gf_SyncPrograssForm.Text)
         Assert.Empty(Exec("select 1 from contact where last_name = @p0", ls_last).Rows)
+        Assert.Contains("079 1|6", Comms(lo_edited))
+        Assert.Equal("079 1", LinkedItem(lo_edited).MobileTelephoneNumber)
         Assert.Empty(Errors)
     End Sub
 

@@ -96,6 +96,7 @@ Public Class EmailTests
         Assert.Equal({"plan.txt", "note-" & R & ".txt"}, mail.Attachments.Cast(Of Ol.Attachment).Select(Function(a) a.FileName))
         Dim row = Exec("select e.email_subject, e.email_path, d.title from email e join document d on d.document_id=e.document_id where e.email_id=@p0", id).Rows(0)
         Assert.Equal({"Offer " & R & " v2", mail.Parent.FolderPath, "Offer " & R & " v2"}, row.ItemArray)
+        Assert.Equal(Date.Today, CDate(Exec("select modify_date from email where email_id=@p0", id).Rows(0)(0)).Date)
         Assert.Equal(1, Exec("select 1 from document_contact where document_id=@p0 and contact_id=@p1", id, annID).Rows.Count)
         Assert.Equal({"note-" & R & ".txt"}, AttachmentNames(id))
         Assert.True(Uploaded(id, "note-" & R & ".txt"))
@@ -116,8 +117,10 @@ Public Class EmailTests
 
         Dim project = Assert.Single(Exec("select e.email_id, e.email_subject, e.clc_project_name from email e join document_project dp on dp.document_id=e.document_id where dp.project_id=@p0", projectID).Rows)
         Assert.Equal({"Plan " & R, "Library"}, {project(1).ToString, project(2).ToString})
-        Dim contact = Assert.Single(Exec("select e.email_id, e.email_subject, dc.is_default_contact from email e join document_contact dc on dc.document_id=e.document_id where dc.contact_id=@p0", annID).Rows)
-        Assert.Equal({"Hello " & R, "1"}, {contact(1).ToString, contact(2).ToString})
+        ' The contact folder comes after the project folder; none of the project's values carry into it.
+        Dim contact = Assert.Single(Exec("select e.email_id, e.email_subject, dc.is_default_contact, coalesce(d.clc_project_name_full, d.file_storage_structure, d.clc_project_folder, '') from email e " &
+                                         "join document_contact dc on dc.document_id=e.document_id join document d on d.document_id=e.document_id where dc.contact_id=@p0", annID).Rows)
+        Assert.Equal({"Hello " & R, "1", ""}, {contact(1).ToString, contact(2).ToString, contact(3).ToString})
         For Each pair In {({project(0), projectMail, "plan.txt"}), ({contact(0), contactMail, "hello.txt"})}
             Assert.Equal({pair(2)}, AttachmentNames(pair(0)))
             Assert.True(Uploaded(pair(0), pair(2)))

@@ -10,7 +10,7 @@ Public Class EventTests
     Private ReadOnly Tag As String = Guid.NewGuid.ToString.Substring(0, 8)
 
     <Fact>
-    Public Sub Sync_OneWayThenTwoWay_CarriesEventsAndChangesBothWays()
+    Public Sub Sync_OneWayThenTwoWay_CarriesEventsChangesAndDeletionsBothWays()
         Dim lo_contact As Guid = Guid.NewGuid
         Exec("insert into communications (communication_id, description, contact_id, system_type_id) values (@p0, 'ann@lee.org', @p1, 4)", Guid.NewGuid, lo_contact)
         Dim li_meeting As Integer = NewEvent("Meeting", 3)
@@ -21,7 +21,7 @@ Public Class EventTests
         NewEvent("Review", 3, lo_recID)
         Dim lo_project As Guid = Guid.NewGuid
         Exec("insert into project (project_id, project_number, project_name) values (@p0, @p1, 'Tower')", lo_project, "P" & Tag)
-        NewEvent("Site visit", 1, Nothing, lo_project)
+        Dim li_visit As Integer = NewEvent("Site visit", 1, Nothing, lo_project)
         Dim lo_apt As AppointmentItem = gf_GetArchiFolder(OlItemType.olAppointmentItem).Items.Add(OlItemType.olAppointmentItem)
         lo_apt.Subject = "Lunch " & Tag
         lo_apt.Start = Start.AddDays(1)
@@ -42,6 +42,18 @@ Public Class EventTests
         Assert.Single(gf_GetArchiFolder(OlItemType.olAppointmentItem).Items.Cast(Of Object).Where(Function(i) i.Subject = "[P" & Tag & "][Tower]:Site visit " & Tag))
         Assert.Equal(0, Exec("select event_id from event where name in (@p0, @p1)", "Lunch " & Tag, "Order " & Tag).Rows.Count)
 
+        ' One-way, Outlook's edits of linked items give way to ElriTec's values.
+        lo_meeting.Subject = "Edited " & Tag
+        lo_meeting.Save()
+        lo_call.Subject = "Edited " & Tag
+        lo_call.Save()
+        clsEventHelper.gf_SyncEvents(False)
+        Assert.Equal({"Meeting " & Tag, "Call " & Tag}, {lo_meeting.Subject, lo_call.Subject})
+        Assert.Empty(Exec("select 1 from event where name = @p0", "Edited " & Tag).Rows)
+
+        Exec("insert into sync_deleted_items (sync_id_outlook, user_id, item_type, event_id) select sync_id_outlook, user_id, 'EVENT', event_id from user_sync_event where event_id = @p0", li_visit)
+        Exec("delete from user_sync_event where event_id = @p0", li_visit)
+        Exec("delete from event where event_id = @p0", li_visit)
         Exec("update event set name = @p1, modify_date = @p2 where event_id = @p0", li_meeting, "Moved " & Tag, Date.Now.AddMinutes(1))
         lo_call.Subject = "Called " & Tag
         lo_call.Save()
@@ -53,12 +65,15 @@ Public Class EventTests
         Dim lo_lunch As DataRow = Exec("select e.start_datetime, s.sync_id_outlook from event e join user_sync_event s on s.event_id = e.event_id where s.user_id = @p0 and e.name = @p1", UserID, "Lunch " & Tag).Rows(0)
         Assert.Equal({Start.AddDays(1), lo_apt.UserProperties("OUTLOOKID").Value}, {lo_lunch(0), lo_lunch(1)})
         Assert.Equal("00000002-0000-0000-0000-000000000000", Exec("select event_type_id from event where name = @p0", "Order " & Tag).Rows(0)(0).ToString)
+        Assert.Empty(gf_GetArchiFolder(OlItemType.olAppointmentItem).Items.Cast(Of Object).Where(Function(i) CStr(i.Subject).EndsWith("Site visit " & Tag)))
+        Assert.Empty(Exec("select 1 from event where name = @p0", "Site visit " & Tag).Rows)
         Assert.Empty(Errors)
     End Sub
 
     <Fact>
     Public Sub Add_PutsTheEventIntoItsFolderLinkedAndOpensIt()
         Dim li_id As Integer = NewEvent("Plan", 2)
+        Exec("update event set end_datetime = null where event_id = @p0", li_id)
         Dim lo_shown As Object = Nothing
         OnInspector(Sub(item) lo_shown = item, "Close")
 
@@ -71,8 +86,8 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Public Sub View_WritesAnEditSavedInOutlookBack_AndWarnsForAnEventNotInOutlook()
-        Dim li_id As Integer = NewEvent("Visit", 3)
+    Public Sub View_WritesAnEditSavedInAnOccurrenceBack_AndWarnsForAnEventNotInOutlook()
+        Dim li_id As Integer = NewEvent("Visit", 3, NewRecurrence("Weekly", 2, 1, "1"))
         clsEventHelper.gf_SyncEvents(False)
         OnInspector(Sub(item) item.Subject = "Visited " & Tag, "Save", "Close")
 

@@ -8,8 +8,11 @@ Imports MySqlConnector
 ''' </summary>
 Public MustInherit Class TestBase
     Inherits clsAOGeneral
+    Implements IDisposable
 
     Public Shared ReadOnly Errors As New List(Of String)
+    ''' <summary>The dialog timers of the running test; a test that ends leaves none to act on the next one's windows.</summary>
+    Private Shared ReadOnly Timers As New List(Of System.Windows.Forms.Timer)
     Protected ReadOnly UserID As Guid = Guid.NewGuid
     Protected ReadOnly UserContactID As Guid = Guid.NewGuid
     Protected ReadOnly StoreFile As String = IO.Path.Combine(IO.Path.GetTempPath, "mira-store-" & Guid.NewGuid.ToString & ".xml")
@@ -72,6 +75,19 @@ Public MustInherit Class TestBase
         End Using
     End Function
 
+    ''' <summary>As the program's next start: Outlook's store is read anew from its file.</summary>
+    Protected Shared Sub Restart()
+        Dim ls_file As String = IO.Path.Combine(IO.Path.GetTempPath, "mira-store-" & Guid.NewGuid.ToString & ".xml")
+        IO.File.Copy(Environment.GetEnvironmentVariable("MIRATEC_OUTLOOK_STORE"), ls_file)
+        Environment.SetEnvironmentVariable("MIRATEC_OUTLOOK_STORE", ls_file)
+        ls_OutlookApp = Nothing
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Timers.ForEach(Sub(t) t.Stop())
+        Timers.Clear()
+    End Sub
+
     ''' <summary>The Outlook store the code under test sees.</summary>
     Protected Function Outlook() As Microsoft.Office.Interop.Outlook.NameSpace
         Return gf_OutLookApplication.GetNamespace("MAPI")
@@ -80,6 +96,7 @@ Public MustInherit Class TestBase
     ''' <summary>Acts as the user on the next inspector that opens: act gets its item, then the named buttons (Save, Close, Send) are clicked.</summary>
     Protected Shared Sub OnInspector(ByVal act As Action(Of Object), ParamArray buttons() As String)
         Dim t As New System.Windows.Forms.Timer With {.Interval = 100}
+        Timers.Add(t)
         AddHandler t.Tick, Sub()
                                Dim f = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).FirstOrDefault(Function(x) x.Controls.OfType(Of System.Windows.Forms.PropertyGrid).Any)
                                If f Is Nothing Then Return
@@ -96,6 +113,7 @@ Public MustInherit Class TestBase
     Protected Shared Function CloseNextDialog() As Func(Of String)
         Dim ls_title As String = Nothing
         Dim t As New System.Windows.Forms.Timer With {.Interval = 100}
+        Timers.Add(t)
         AddHandler t.Tick, Sub()
                                Dim f = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).FirstOrDefault(Function(x) x.Modal)
                                If f Is Nothing Then Return
