@@ -466,13 +466,15 @@ Namespace Microsoft.Office.Interop.Outlook
 
         ''' <summary>The occurrences of this series: copies carrying its EntryID, user properties and recipients.</summary>
         Friend Function Expand() As IEnumerable(Of Object)
+            ' An occurrence's state as expanded is the series' with its own start: written once, not once an occurrence.
+            Dim series = Store.Text(ToXml()), start = "<Start>" & Store.Fmt(_Start) & "</Start>"
             Return Pattern.Dates.Where(Function(d) Not Pattern.Deleted.Contains(d)).Select(
                 Function(d)
                     Dim o = DirectCast(MemberwiseClone(), AppointmentItem)
                     o.Master = Me
                     o.Insp = Nothing
                     o._Start = d + _Start.TimeOfDay
-                    o.Snap = Store.Text(o.ToXml)
+                    o.Snap = series.Replace(start, "<Start>" & Store.Fmt(o._Start) & "</Start>")
                     Return CObj(o)
                 End Function).ToList
         End Function
