@@ -679,9 +679,9 @@ Public Class clsAOGeneral
                     If go_Task.Recipients.Count > 1 Then
                         Ls_oname = "<Multiple>"
                     ElseIf go_Task.Recipients.Count = 1 Then
-                        ' The single recipient is looked up by name, where 0 means unknown, but
+                        ' The single recipient is looked up by name, where Guid.Empty means unknown, but
                         ' the stored name is fetched by address.
-                        If clsElriTecHelper.gf_GetContactIDByName(go_Task.Recipients(1).Name) = 0 Then
+                        If clsElriTecHelper.gf_GetContactIDByName(go_Task.Recipients(1).Name) = Guid.Empty Then
                             Ls_oname = "<None>"
                         Else
                             Ls_oname = clsElriTecHelper.gf_GetContactNameByEmail(go_Task.Recipients(1).Address)
@@ -726,7 +726,7 @@ Public Class clsAOGeneral
                     Dim ls_userid As Integer = GlobalOlClientID
                     For Each lr_recipient As Recipient In go_Task.Recipients
                         'go through all recipients and decide on insertion on the account
-                        If clsElriTecHelper.gf_UpdateEventAttendee(gi_ItemID, lr_recipient.Name) = 0 Then
+                        If clsElriTecHelper.gf_UpdateEventAttendee(gi_ItemID, lr_recipient.Address) = 0 Then
                             lI_olClientID = clsElriTecHelper.gf_GetContactIDByEmail(lr_recipient.Address)
                             If Not lI_olClientID = Guid.Empty Then
                                 clsElriTecHelper.gf_CreaterNewEventAttendee(Guid.NewGuid(), gi_ItemID, CStr(ls_userid), lI_olClientID.ToString, lr_recipient.Address, False)
@@ -852,7 +852,7 @@ Public Class clsAOGeneral
     Public Shared Function gf_NumbertoGUID(ByVal lNumber As Integer) As Guid
         Dim lGuid As Guid
 
-        Dim lS_Tail As String = "-0000-0000-0000-000000000000}"
+        Dim lS_Tail As String = "-0000-0000-0000-000000000000"
         Dim lS_Head As String = Nothing
 
         ' The number in hex, left-padded to eight digits, forms the first group: 26 gives

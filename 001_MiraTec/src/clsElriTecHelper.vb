@@ -20,7 +20,7 @@ Public Class clsElriTecHelper
     Public Shared gs_addressCommunicationDetailSQL As String = "SELECT c.*, pc.description as communicationtype,c.communication_id as id,c.sort_order ,c.system_type_id  FROM communications AS c left JOIN pref_communication_types  pc ON c.communication_type_id = pc.communication_type_id where c.address_id=? order by c.sort_order"
     Public Shared gs_eventAttendeeSQL As String = "SELECT * FROM event_attendee where event_id=?"
     Public Shared ls_NewcontactIDSQL As String = "select max(contact_id) from contact"
-    Public Shared ls_communicationTypeIDSQL As String = "ELECT communication_type_id FROM pref_communication_types where description= ?"
+    Public Shared ls_communicationTypeIDSQL As String = "SELECT communication_type_id FROM pref_communication_types where description= ?"
     Public Shared gs_insertnewContactSQL As String = "insert into contact(contact_id,contact_type,contact_name,name_suffix,salutation,first_name,middle_initial,last_name,clc_contact_name_display,company_name,job_title,misc_comments,ol_client_id,clc_primary_communication,clc_flag_active,clc_flag_sync,clc_flag_billing,clc_Sync_Method,create_date,modify_date) values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,1,1,'media:///checkbox_checked.gif','OutLook',?,?) "
     Public Shared gs_updateContactSQL As String = "update contact set contact_type=?,job_title=?,misc_comments=? ,clc_primary_communication =?,modify_date=? where(contact_id=?)"
     Public Shared gs_insertNewCommunicationSQL As String = "insert into  communications(communication_id,description,extension,contact_id,ol_client_id,Communication_type_id,address_id,system_type_id,sort_order) values(?,?,?,?,?,?,?,?,(select case when max(sort_order) is null then 1 else max(sort_order)+1 end  from communications where address_id=?))"
@@ -62,7 +62,7 @@ Public Class clsElriTecHelper
                             If isincludelist = True Then
                                 .CommandText = "select * from contact where clc_flag_sync=1 and contact_id  in ( " + includelist + " )"
                             Else
-                                .CommandText = "select * from contact where clc_flag_sync=1 and (modify_date>=? or modify_date is null )  or contact_id not in ( " + excludelist + " )"
+                                .CommandText = "select * from contact where clc_flag_sync=1 and ((modify_date>=? or modify_date is null )  or contact_id not in ( " + excludelist + " ))"
                                 .Parameters.Add(New OleDbParameter).Value = lastmodifydate
                             End If
                         Else
@@ -276,8 +276,7 @@ Public Class clsElriTecHelper
             End If
             Return Nothing
         Catch ex As Exception
-
-            Return 0
+            Throw
         End Try
     End Function
 
@@ -500,7 +499,7 @@ Public Class clsElriTecHelper
             End With
             Dim modfiy As DateTime = DateTime.MinValue
             Dim obj As Object = _Cmd.ExecuteScalar
-            Return If(String.IsNullOrEmpty(obj.ToString()), modfiy, If(DateTime.TryParse(obj, modfiy), modfiy, modfiy))
+            Return If(obj Is Nothing OrElse String.IsNullOrEmpty(obj.ToString()), modfiy, If(DateTime.TryParse(obj, modfiy), modfiy, modfiy))
         Else
             Return Nothing
         End If
@@ -635,7 +634,7 @@ Public Class clsElriTecHelper
 
             End If
         Catch ex As Exception
-            Return 0
+            Throw
         End Try
     End Function
     Public Shared Function gf_GetEventDetail(ByVal projectNumber As String, ByVal projectname As String, ByVal eventname As String, ByVal desc As String, Start As DateTime, eventdate As DateTime, Enddate As DateTime, Optional ByVal isToDO As Boolean = False) As DataTable
@@ -831,7 +830,7 @@ Public Class clsElriTecHelper
                                    & " inner join user_sync_email se on se.email_id=e.email_id inner join contact c on c.contact_id=dc.contact_id where c.contact_id=?"
                 Case "Company eMails".ToUpper
                     _Cmd.CommandText = "select sync_id_outlook from document_contact dc inner join email e on dc.document_id=e.document_id  " _
-                                    & " inner join user_sync_email se on se.email_id=e.email_id inner join contact c on c.contact_id=dc.company_name=?"
+                                    & " inner join user_sync_email se on se.email_id=e.email_id inner join contact c on c.contact_id=dc.contact_id where c.company_name=?"
             End Select
             With _Cmd
                 .CommandType = CommandType.Text
@@ -1242,13 +1241,14 @@ Public Class clsElriTecHelper
                 Dim ls_Add As String = ls_address1
                 If ls_Add.Contains(vbCr) Then
                     address1 = ls_Add.Substring(0, ls_Add.IndexOf(vbCr))
-                    address2 = ls_Add.Substring(ls_Add.IndexOf(vbCr))
+                    address2 = ls_Add.Substring(ls_Add.IndexOf(vbCr)).TrimStart(vbCrLf.ToCharArray)
                 Else
                     address1 = ls_address1
-                    address2 = String.Empty
+                    address2 = ls_address2
                 End If
             Catch ex As Exception
                 address1 = ls_address1
+                address2 = ls_address2
             End Try
 
 
@@ -1262,8 +1262,8 @@ Public Class clsElriTecHelper
                 .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(ls_middle_initial, 5)
                 .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(ls_last_name, 48)
                 .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(ls_company_name, 48)
-                .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(ls_address1, 54)
-                .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(ls_address2, 54)
+                .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(address1, 54)
+                .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(address2, 54)
                 .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(ls_city, 28)
                 .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(ls_zip, 15)
                 .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(ls_state, 48)
@@ -1343,10 +1343,13 @@ Public Class clsElriTecHelper
                 .Transaction = Nothing
             End With
 
+            ' A number after the last "x" is the phone extension: "555-0100 x12" keeps "x12" apart.
+            Dim li_x As Integer = ls_description.LastIndexOf("x")
+            If li_x > -1 AndAlso Not IsNumeric(ls_description.Substring(li_x + 1)) Then li_x = -1
             With _Cmd
                 .Parameters.Add(New OleDb.OleDbParameter).Value = li_communication_id
-                .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(If(ls_description.IndexOf("x") > -1, ls_description.Substring(0, ls_description.LastIndexOf("x")), ls_description), 49)
-                .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(If(ls_description.IndexOf("x") > -1, ls_description.Substring(ls_description.LastIndexOf("x")), ""), 9)
+                .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(If(li_x > -1, ls_description.Substring(0, li_x), ls_description), 49)
+                .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(If(li_x > -1, ls_description.Substring(li_x), ""), 9)
                 .Parameters.Add(New OleDb.OleDbParameter).Value = li_contactid
                 .Parameters.Add(New OleDb.OleDbParameter).Value = clsAOGeneral.GlobalOlClientID
                 .Parameters.Add(New OleDb.OleDbParameter).Value = communicationtypeid
@@ -1451,6 +1454,7 @@ Public Class clsElriTecHelper
                 .CommandText = ls_communicationTypeIDSQL
                 .CommandType = CommandType.Text
                 .Transaction = Nothing
+                .Parameters.Add(New OleDbParameter).Value = ls_typename
             End With
             Dim ls_id As Long = _Cmd.ExecuteScalar
             Return ls_id + 1
@@ -1716,7 +1720,7 @@ Public Class clsElriTecHelper
                 .Parameters.Add(New OleDb.OleDbParameter).Value = number_of_occurrences
                 .Parameters.Add(New OleDb.OleDbParameter).Value = occurrence_end_by
                 .Parameters.Add(New OleDb.OleDbParameter).Value = qualifier
-                If daysofmonth < 31 AndAlso daysofmonth >= 0 Then
+                If daysofmonth < 32 AndAlso daysofmonth >= 0 Then
                     .Parameters.Add(New OleDb.OleDbParameter).Value = daysofmonth
                 Else
                     .Parameters.Add(New OleDb.OleDbParameter).Value = DBNull.Value
@@ -1755,7 +1759,7 @@ Public Class clsElriTecHelper
                 .Parameters.Add(New OleDb.OleDbParameter).Value = number_of_occurrences
                 .Parameters.Add(New OleDb.OleDbParameter).Value = occurrence_end_by
                 .Parameters.Add(New OleDb.OleDbParameter).Value = qualifier
-                If daysofmonth < 31 AndAlso daysofmonth >= 0 Then
+                If daysofmonth < 32 AndAlso daysofmonth >= 0 Then
                     .Parameters.Add(New OleDb.OleDbParameter).Value = daysofmonth
                 Else
                     .Parameters.Add(New OleDb.OleDbParameter).Value = DBNull.Value
@@ -2001,7 +2005,7 @@ Public Class clsElriTecHelper
             End If
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -2029,9 +2033,9 @@ Public Class clsElriTecHelper
             _Cmd.ExecuteNonQuery()
         End If
     End Sub
-    Public Shared Function gf_GetContactIDByName(ByVal ls_clc_user As String) As Integer
+    Public Shared Function gf_GetContactIDByName(ByVal ls_clc_user As String) As Guid
         If String.IsNullOrEmpty(ls_clc_user) Then
-            Return 0
+            Return Guid.Empty
         End If
         If clsAOGeneral.gf_OpenElriTecConnection Then
             Dim _Cmd As OleDbCommand = clsAOGeneral.gf_GetCommand
@@ -2043,9 +2047,9 @@ Public Class clsElriTecHelper
             End With
             Dim obj As Object = _Cmd.ExecuteScalar()
             If obj Is Nothing Then
-                Return 0
+                Return Guid.Empty
             Else
-                Return CInt(obj)
+                Return New Guid(obj.ToString)
             End If
         Else
             Return Nothing

@@ -268,7 +268,7 @@ L0:
                 lo_mailitem.HTMLBody = "<br><br>" + GetSignature(aa) & "<br>" & lo_mailitem.HTMLBody
             End If
         Catch ex As Exception
-
+            clsAOGeneral.OnAOOutlookErrorEvnt.Invoke("lf_CreateNewMail", New AOOutlookErrArgs(ex.ToString))
         End Try
         Return lo_mailitem
     End Function
@@ -285,6 +285,7 @@ L0:
             f.Close()
         Catch ex As Exception
             sSig = String.Empty
+            If f IsNot Nothing Then f.Close()
         End Try
         Return sSig
     End Function
@@ -570,6 +571,7 @@ L0:
                     clsElriTecHelper.gf_CreateNewDocument(doc_id, lo_attachment.Parent.CreationTime, lo_attachment.Parent.LastModificationTime, lo_attachment.Parent.CreationTime, lo_attachment.FileName, lo_attachment.FileName, clsAOGeneral.GlobalOlClientID, clsAOGeneral.GlobalUserID, ls_ProjectNumber, ls_ProjectName, ls_ProjecFulltName, ls_CoverImage, ls_filestroage, 1, Guid.Empty, li_projectid, lo_attachment.FileName, "EmailAttachments/EmailID_" & CurrentMailID.ToString & "/", ls_extension)
                     clsElriTecHelper.gf_CreateEmailAttachment(Guid.NewGuid, CurrentMailID, "EmailAttachments/EmailID_" & CurrentMailID.ToString & "/", Date.Now, clsAOGeneral.GlobalUserID, clsAOGeneral.GlobalUserID, Date.Now, clsAOGeneral.GlobalOlClientID, doc_id, lo_attachment.FileName, "F9K-A050203-0-" + integer_counter.ToString + "." + ls_extension, lo_attachment.FileName)
                     lo_attachment.SaveAsFile(ls_attachment_file)
+                    integer_counter += 1
                 End If
             Next
 
@@ -595,7 +597,7 @@ L0:
             ' into a quoted list. For example, "|.id1|.,|.id2|." becomes "'id1','id2'".
             Dim aos_deletedattchment As DataTable = clsElriTecHelper.gf_GetDataTable("select '|.'+CONVERT(varchar(50), email_attachment_id)+'|.' as ID  from email_attachment where filename_original not in(" + attachmentids + ") and email_id='" & li_currentemilid.ToString & "'", "")
 
-            If Not aos_deletedattchment Is Nothing Then
+            If Not aos_deletedattchment Is Nothing AndAlso aos_deletedattchment.Rows.Count > 0 Then
                 attachmentids = String.Join(",", aos_deletedattchment.AsEnumerable.Select(Function(atch As DataRow) atch.Field(Of String)("ID")).ToArray)
                 attachmentids = attachmentids.Replace("|.", "'")
                 clsElriTecHelper.gf_ExecuteNonQuery("delete from email_attachment where email_attachment_id in(" + attachmentids + ")")
@@ -755,7 +757,8 @@ L0:
                                 lf_AddNewEmailToAO(Defaultconatct, current, lb_isproject, li_parentid, li_projectid, ls_parentfolder, ls_project, ls_projectFullname, ls_ProjectCover, ls_filestroage, lo_mail, contactids, li_folder.EmailParentFolder, container_contactid)
                             End If
                         Catch ex As Exception
-
+                            clsAOGeneral.OnAOOutlookErrorEvnt.Invoke("gf_SyncMail", New AOOutlookErrArgs("BaseFolder:" + li_folder.BaseFolder + ": EmailParentFolder:" + li_folder.EmailParentFolder + ex.ToString))
+                            IsAllSyncsucessfully = False
                         End Try
                     Next
                 End If

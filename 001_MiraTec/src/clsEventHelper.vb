@@ -546,22 +546,23 @@ Public Class clsEventHelper
                                 Dim ls_DayOfMonth = la_eventFrequency.Rows(0).Item("DayOfMonth")
                                 Short.TryParse(ls_DayOfMonth, AppRecurence.DayOfMonth)
                             End If
-                            If la_eventFrequency.Rows(0).Item("MonthOfYear") <= 12 AndAlso la_eventFrequency.Rows(0).Item("MonthOfYear") >= 1 Then
+                            If la_eventFrequency.Rows(0).Item("MonthOfYear") <= 11 AndAlso la_eventFrequency.Rows(0).Item("MonthOfYear") >= 0 Then
                                 Dim ls_MonthOfYear = la_eventFrequency.Rows(0).Item("MonthOfYear")
                                 Short.TryParse(ls_MonthOfYear, AppRecurence.MonthOfYear)
                             End If
-                            ' This increment sits outside the range check, so it runs even when
-                            ' the stored month was out of range, advancing whatever month the
-                            ' pattern already held. A stored 3 becomes 4.
+                            ' ElriTec counts months from 0 (gf_CreateReccurrenceEntry stores Outlook's
+                            ' month less one), so a stored 3 becomes April's 4. This increment sits
+                            ' outside the range check, so it runs even when the stored month was out
+                            ' of range, advancing whatever month the pattern already held.
                             AppRecurence.MonthOfYear += 1
 
                         Else
                             AppRecurence.RecurrenceType = OlRecurrenceType.olRecursYearNth
-                            If la_eventFrequency.Rows(0).Item("MonthOfYear") <= 12 AndAlso la_eventFrequency.Rows(0).Item("MonthOfYear") >= 1 Then
+                            If la_eventFrequency.Rows(0).Item("MonthOfYear") <= 11 AndAlso la_eventFrequency.Rows(0).Item("MonthOfYear") >= 0 Then
                                 Dim ls_MonthOfYear = la_eventFrequency.Rows(0).Item("MonthOfYear")
                                 Short.TryParse(ls_MonthOfYear, AppRecurence.MonthOfYear)
-                                ' Here the increment runs only for an in-range stored month; a
-                                ' stored 3 becomes 4.
+                                ' Here the increment runs only for an in-range stored month (0 to
+                                ' 11); a stored 3 becomes 4.
                                 AppRecurence.MonthOfYear += 1
                             End If
                             If la_eventFrequency.Rows(0).Item("qualifier") > 0 AndAlso la_eventFrequency.Rows(0).Item("qualifier") < 6 Then
@@ -630,6 +631,7 @@ Public Class clsEventHelper
 
             End If
         Catch ex As Exception
+            OnAOOutlookErrorEvnt.Invoke("CreateRecurringAppointment", New AOOutlookErrArgs(ex.ToString))
         End Try
     End Function
 
@@ -904,6 +906,8 @@ Public Class clsEventHelper
             ' IN list.
             lo_quotedLst_emailaddress.Add("'" + Replace(s, "'", "''") + "'")
         Next
+        ' With no recipients the IN list holds NULL, which matches no row.
+        If lo_quotedLst_emailaddress.Count = 0 Then lo_quotedLst_emailaddress.Add("NULL")
 
         Dim dt = clsElriTecHelper.gf_GetDataTable("select cm.contact_id,c.clc_contact_name_display,cm.description from communications cm inner join contact c  on cm.contact_id=c.contact_id where cm.description in ( " & (String.Join(",", lo_quotedLst_emailaddress.ToArray) & " )"), "")
 

@@ -213,13 +213,13 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
         ' A contact counts as new when it has no Type tag, or when its ArchiID is not found in
         ' aocontactidlist. OrElse makes sure ArchiID is only read on contacts that carry Type.
         newcontactlist = (From t In ao_archifolder.Items
-                          Where t.UserProperties("Type") Is Nothing OrElse
+                          Where t.UserProperties("Type") Is Nothing OrElse t.UserProperties("ArchiID") Is Nothing OrElse
                                 aocontactidlist.Contains(t.UserProperties("ArchiID").Value.ToString) = False
                           Select CType(t, Outlook.ContactItem)).ToList
         Long.TryParse(newcontactlist.Count, noofnewcontact)
         ' Only contacts with a Type tag and a non-empty ArchiID are listed.
         outlookIdlist = (From t In ao_archifolder.Items
-                         Where t.UserProperties("Type") IsNot Nothing AndAlso
+                         Where t.UserProperties("Type") IsNot Nothing AndAlso t.UserProperties("ArchiID") IsNot Nothing AndAlso
                                Not String.IsNullOrEmpty(t.UserProperties("ArchiID").Value.ToString)
                          Select CStr(t.UserProperties("ArchiID").Value)).ToArray
         ' The comparison includes syncstartDate itself, time of day included. Contacts without an
@@ -327,7 +327,7 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
         Dim _namespace As Outlook.NameSpace = _outlook.GetNamespace("mapi")
         Dim ao_archifolder As Outlook.MAPIFolder = gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem)
         If ao_archifolder Is Nothing Then
-            ao_archifolder = _namespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
+            ao_archifolder = _namespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
         End If
         Dim sharedItems As Outlook.Items = ao_archifolder.Items
         sharedItems.IncludeRecurrences = True
@@ -336,7 +336,7 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
 
         Dim aptmaseter As Outlook.AppointmentItem = (From t In sharedItems
                                                      Where t.UserProperties("MASTEROUTLOOKID") IsNot Nothing AndAlso
-                                                                 t.UserProperties("MASTEROUTLOOKID").Value.ToString <> recID
+                                                                 t.UserProperties("MASTEROUTLOOKID").Value.ToString = recID
                                                              Order By t.Start
                                                              Select CType(t, Outlook.AppointmentItem)).FirstOrDefault
         Return aptmaseter
@@ -348,7 +348,7 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
         Dim _namespace As Outlook.NameSpace = _outlook.GetNamespace("mapi")
         Dim ao_archifolder As Outlook.MAPIFolder = gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem)
         If ao_archifolder Is Nothing Then
-            ao_archifolder = _namespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
+            ao_archifolder = _namespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
         End If
         Dim sharedItems As Outlook.Items = ao_archifolder.Items
         sharedItems.IncludeRecurrences = True
@@ -393,7 +393,7 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
         Dim _namespace As Outlook.NameSpace = _outlook.GetNamespace("mapi")
         Dim ao_archifolder As Outlook.MAPIFolder = gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem)
         If ao_archifolder Is Nothing Then
-            ao_archifolder = _namespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
+            ao_archifolder = _namespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
         End If
 
         Dim sharedItems As Outlook.Items = ao_archifolder.Items
@@ -417,7 +417,7 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
         Dim _namespace As Outlook.NameSpace = _outlook.GetNamespace("mapi")
         Dim ao_archifolder As Outlook.MAPIFolder = gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem)
         If ao_archifolder Is Nothing Then
-            ao_archifolder = _namespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
+            ao_archifolder = _namespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
         End If
 
         ' An appointment is listed when it has no OUTLOOKID, has no Type, or its EntryID is absent
@@ -438,7 +438,7 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
         Dim ao_appointmentitemlist As New List(Of Outlook.AppointmentItem)
         For Each aptitem As Outlook.AppointmentItem In ao_archifolder.Items
             ' Appointments without an ArchiID are never returned.
-            If aptitem.UserProperties("ArchiID") IsNot Nothing AndAlso ls_id.Contains(aptitem.UserProperties("ArchiID").Value.ToString) = False Then
+            If aptitem.UserProperties("ArchiID") IsNot Nothing AndAlso ls_id.Split(","c).Contains(aptitem.UserProperties("ArchiID").Value.ToString) = False Then
                 ao_appointmentitemlist.Add(aptitem)
             End If
         Next
@@ -463,7 +463,7 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
         Dim ldt_datevalue As Date = DateTime.Now
         ldt_enddate = ldt_datevalue.AddMonths(1)
         If recPatt.NoEndDate = False Then
-            ldt_enddate = recPatt.PatternStartDate
+            ldt_enddate = recPatt.PatternEndDate
         End If
         ' CStr formats the dates with the current culture, and Restrict then reads that text.
         ls_searchstring = "([Start] >= '" & CStr(ldt_startDate)
@@ -516,10 +516,10 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
 
         Return (From lst In lo_sharedItems.Restrict(ls_searchstring)
                Where lst.IsRecurring AndAlso
-               lst.Interval = lo_masterTask.GetRecurrencePattern.Interval AndAlso
-               lst.Occurrences = lo_masterTask.GetRecurrencePattern.Occurrences AndAlso
-               lst.StartTime = lo_masterTask.GetRecurrencePattern.StartTime AndAlso
-               lst.EndTime = lo_masterTask.GetRecurrencePattern.EndTime
+               lst.GetRecurrencePattern.Interval = lo_masterTask.GetRecurrencePattern.Interval AndAlso
+               lst.GetRecurrencePattern.Occurrences = lo_masterTask.GetRecurrencePattern.Occurrences AndAlso
+               lst.GetRecurrencePattern.StartTime = lo_masterTask.GetRecurrencePattern.StartTime AndAlso
+               lst.GetRecurrencePattern.EndTime = lo_masterTask.GetRecurrencePattern.EndTime
                Select CType(lst, Outlook.AppointmentItem)).ToList
 
 
@@ -559,8 +559,8 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
                 .CompanyName = company_name
                 .Profession = contact_type
                 .JobTitle = job_title
-                ' Body and the ArchiID tag are written only inside this branch, so a contact
-                ' created without an address carries neither.
+                ' The address fields are written only when there is an address; Body and the
+                ' ArchiID tag are written for every contact.
                 If la_contactaddress.HasValue Then
                     .BusinessAddressStreet = la_contactaddress.Value.ls_address1
                     .BusinessAddress = la_contactaddress.Value.ls_address1
@@ -574,22 +574,22 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
                     .MobileTelephoneNumber = la_contactaddress.Value.ls_Cellur
                     .Email1Address = la_contactaddress.Value.ls_Email
                     .Title = la_contactaddress.Value.ls_Title
-
-                    .Body = comments
-                    ' ArchiID is stored as a text user property. False keeps it out of the
-                    ' folder's field list.
-                    lo_userproperty = .UserProperties.Add("ArchiID", Outlook.OlUserPropertyType.olText, False)
-                    lo_userproperty.Value = contact_id
-
                 End If
+
+                .Body = comments
+                ' ArchiID is stored as a text user property. False keeps it out of the
+                ' folder's field list.
+                lo_userproperty = .UserProperties.Add("ArchiID", Outlook.OlUserPropertyType.olText, False)
+                lo_userproperty.Value = contact_id
             End With
 
             ' The contact is saved first and only then moved into the archive folder, if one
-            ' exists. Without that folder it stays where CreateItem saved it.
+            ' exists; the moved item is the one whose EntryID is returned. Without that folder it
+            ' stays where CreateItem saved it.
             lo_contactitem.Save()
             lo_archifolder = gf_GetArchiFolder(Outlook.OlItemType.olContactItem)
             If Not lo_archifolder Is Nothing Then
-                lo_contactitem.Move(lo_archifolder)
+                lo_contactitem = lo_contactitem.Move(lo_archifolder)
             End If
             Return lo_contactitem.EntryID
         Catch ex As ExecutionEngineException
@@ -878,10 +878,11 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
             Next
         End If
 
-        ' A new task is added unsaved to the archive folder, with Type and ArchiOS tags set.
+        ' A new task is added unsaved to the archive folder, with Type, OUTLOOKID and ArchiOS tags set.
         Dim lo_tsk As Outlook.TaskItem = ao_archifolder.Items.Add(Outlook.OlItemType.olTaskItem)
 
         lf_SetObjectProperties(lo_tsk, "Type", "New")
+        lf_SetObjectProperties(lo_tsk, "OUTLOOKID", outlookid)
         lf_SetObjectProperties(lo_tsk, "ArchiOS", "NEW")
 
         Return lo_tsk
@@ -971,7 +972,7 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
         Dim ao_namespace As Outlook.NameSpace = ao_outlookApp.GetNamespace("mapi")
         Dim ao_archifolder As Outlook.MAPIFolder = gf_GetArchiFolder(Outlook.OlItemType.olTaskItem)
         If ao_archifolder Is Nothing Then
-            sharedItems = ao_namespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar).Items
+            sharedItems = ao_namespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks).Items
         Else
             sharedItems = ao_archifolder.Items
         End If

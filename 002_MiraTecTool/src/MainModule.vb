@@ -139,6 +139,8 @@ Module MainModule
                             ls_type = Microsoft.Office.Interop.Outlook.OlItemType.olAppointmentItem
                         Case "EMAIL"
                             ls_type = Microsoft.Office.Interop.Outlook.OlItemType.olMailItem
+                        Case Else
+                            Continue For
                     End Select
                     Run(ls_type, lo_op, li_id, userid, TwoWaySync)
                 Next
@@ -365,7 +367,9 @@ lblstart:
             lsMajorCurVersion = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly.Location).FileMajorPart().ToString()
             lsMinorCurVersion = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly.Location).FileMinorPart().ToString()
             lsBuildCurVersion = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly.Location).FileBuildPart().ToString()
-            If CInt(lsMajorNumber) >= CInt(lsMajorCurVersion) And CInt(lsMinorNumber) >= CInt(lsMinorCurVersion) And CInt(lsBuildNumber) > CInt(lsBuildCurVersion) Then
+            ' Compared as one version, major first; text that is no number leaves lbNewer False.
+            Dim lbNewer As Boolean = New Version(CInt(lsMajorNumber), CInt(lsMinorNumber), CInt(lsBuildNumber)) > New Version(CInt(lsMajorCurVersion), CInt(lsMinorCurVersion), CInt(lsBuildCurVersion))
+            If lbNewer Then
                 If lsAutoUpdateFolder <> "1" Then
                     lsWebDoc = ""
                     If Not MessageOnly Then
@@ -508,7 +512,7 @@ lblstart:
                 downloadform.Text2.Text = "Downloading Update:"
                 downloadform.Text = gs_AppName & " Outlook Sync Tool" & " Progress"
                 downloadform.Show()
-                downloadform.pbProg.Maximum = response.ContentLength
+                downloadform.pbProg.Maximum = Math.Max(response.ContentLength, 0)
                 gb_CancelPressed = False
                 Do
                     bytesRead = stream.Read(bytes, 0, 1000)
@@ -560,11 +564,11 @@ lblstart:
 lblexit:
                 stream.Close()
                 fs.Close()
-                downloadform.Close()
+                downloadform?.Close()
                 downloadform = Nothing
                 content = "Done"
             Else
-                Dim sr As StreamReader = New StreamReader(response.GetResponseStream(), Encoding.UTF7)
+                Dim sr As StreamReader = New StreamReader(response.GetResponseStream(), Encoding.UTF8)
                 content = sr.ReadToEnd()
                 sr.Close()
             End If

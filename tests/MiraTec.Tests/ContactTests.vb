@@ -19,7 +19,7 @@ Public Class ContactTests
         Dim lo_row As DataRow = Exec("select c.contact_id, c.clc_contact_name_display, a.address1, a.address2, a.city from contact c join user_contact u on u.contact_id = c.contact_id " &
                                      "join address a on a.contact_id = c.contact_id and a.tab_number = 1 where u.user_id = @p0 and c.last_name = @p1", UserID, ls_last).Rows(0)
         Assert.Equal({ls_last & ", Ann", "9 Oak Ave", "Floor 3", "Zug"}, {lo_row(1), lo_row(2), lo_row(3), lo_row(4)})
-        Assert.Equal({"076 5|6", "ann@lee.org|2"}, Comms(lo_row(0)))
+        Assert.Equal({"076 5|6", "alex@lee.org|2"}, Comms(lo_row(0)))
         Assert.Equal(LinkedItem(lo_row(0)).UserProperties("OUTLOOKID").Value, Exec("select sync_id_outlook from user_sync_contact where user_id = @p0 and contact_id = @p1", UserID, lo_row(0)).Rows(0)(0))
         Assert.Empty(Errors)
     End Sub
@@ -108,6 +108,20 @@ Public Class ContactTests
     End Sub
 
     <Fact>
+    Public Sub Rules_OutlookContacts_ACreatedContactIsTaggedAndOneTypedWithoutArchiIDCountsAsNew()
+        Dim lo_typed As ContactItem = gf_GetArchiFolder(OlItemType.olContactItem).Items.Add(OlItemType.olContactItem)
+        lf_SetObjectProperties(lo_typed, "Type", "New")
+        lo_typed.Save()
+        Dim ls_entryID As String = clsOutlookHelper.gf_CreateContact(7, "Zoe", "", "Zed", "", "", "", "note", Date.Now, 0, "Person", Nothing)
+        Assert.Equal("7", CStr(Outlook.GetItemFromID(ls_entryID).UserProperties("ArchiID").Value))
+        Dim ls_modified() As String = Nothing, ls_linked() As String = Nothing, li_total, li_new As Long, lo_new As List(Of ContactItem) = Nothing
+
+        clsOutlookHelper.gf_OutlookContactParameters(ls_modified, li_total, li_new, "", lo_new, ls_linked, Date.Now.AddDays(-1))
+
+        Assert.Equal({2, 2}, {li_total, li_new})
+    End Sub
+
+    <Fact>
     Public Sub Rules_DisplayName_FollowsTheElriTecFormat()
         ' ElriTec.sql's format is "<lastname>, <firstname>".
         Assert.Equal("Lee, Ann", (New Contact With {.first_name = "Ann", .last_name = "Lee"}).clc_contact_name_display)
@@ -168,7 +182,7 @@ Public Class ContactTests
         lo_item.BusinessAddressStreet = "9 Oak Ave" & vbCrLf & "Floor 3"
         lo_item.BusinessAddressCity = "Zug"
         lo_item.MobileTelephoneNumber = "076 5"
-        lo_item.Email1Address = "ann@lee.org"
+        lo_item.Email1Address = "alex@lee.org"
         lo_item.Save()
         Return lo_item.LastName
     End Function

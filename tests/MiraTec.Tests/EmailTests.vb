@@ -204,6 +204,21 @@ Public Class EmailTests
     End Sub
 
     <Fact>
+    Public Sub SyncEmail_TakesAMailOfAContactFolderNamedByNumber_EachAttachmentUnderItsOwnServerName()
+        Dim number As Integer = New Random().Next(1 << 20, Integer.MaxValue)
+        Dim contactID = New Guid(number.ToString("x8") & "-0000-0000-0000-000000000000")
+        Exec("insert into contact (contact_id, first_name, last_name, clc_flag_active, clc_flag_sync) values (@p0, 'Nr', @p1, 1, 1)", contactID, R)
+        Exec("update user_sync_options set flag_upload_attachment_on_server=1 where user_id=@p0", UserID)
+        PutMail("Contact eMails", number.ToString, "Numbered " & R, Nothing, "a.txt", "b.txt")
+
+        clsEmail.gf_SyncEmail()
+
+        Dim id = Assert.Single(Exec("select e.email_id from email e join document_contact dc on dc.document_id=e.document_id where dc.contact_id=@p0", contactID).Rows)(0)
+        Assert.Equal(2, Exec("select distinct filename_encoded from email_attachment where email_id=@p0", id.ToString).Rows.Count)
+        Assert.Empty(Errors)
+    End Sub
+
+    <Fact>
     Public Sub SyncEmail_SkipsAnAttachmentWhoseNameLeavesTheUploadFolder()
         Dim annID = NewContact("Ann", "Lee" & R)
         Exec("update user_sync_options set flag_upload_attachment_on_server=1 where user_id=@p0", UserID)

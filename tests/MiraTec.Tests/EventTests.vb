@@ -100,11 +100,56 @@ Public Class EventTests
         Assert.Empty(Errors)
     End Sub
 
+    <Fact>
+    Public Sub View_ATaskWithARecipientNamedAsAContact_WritesEachSavedEditBackWithOneAttendeeRow()
+        Dim lo_contact As Guid = Guid.NewGuid
+        Exec("insert into contact (contact_id, contact_name, first_name, last_name) values (@p0, @p1, 'Ann', @p2)", lo_contact, "Ann " & Tag, Tag)
+        Exec("insert into communications (communication_id, description, contact_id, system_type_id) values (@p0, @p1, @p2, 4)", Guid.NewGuid, Tag & "@lee.org", lo_contact)
+        Dim lo_card As ContactItem = gf_GetArchiFolder(OlItemType.olContactItem).Items.Add(OlItemType.olContactItem)
+        lo_card.FirstName = "Ann"
+        lo_card.LastName = Tag
+        lo_card.Email1Address = Tag & "@lee.org"
+        lo_card.Save()
+        Dim li_id As Integer = NewEvent("Call", 2)
+        clsEventHelper.gf_SyncEvents(False)
+
+        For Each ls_subject In {"Call Ann", "Call Ann again"}
+            OnInspector(Sub(item)
+                            item.Subject = ls_subject
+                            If item.Recipients.Count = 0 Then item.Recipients.Add("Ann " & Tag)
+                        End Sub, "Save", "Close")
+            clsEventHelper.gf_ViewEventDetail(li_id)
+        Next
+
+        Assert.Equal("Call Ann again", Exec("select name from event where event_id = @p0", li_id).Rows(0)(0))
+        Assert.Single(Exec("select 1 from event_attendee where event_id = @p0 and contact_id = @p1", li_id, lo_contact).Rows)
+        Assert.Empty(Errors)
+    End Sub
+
+    <Fact>
+    Public Sub Rules_OutlookLookups_FindTheSeriesItsOccurrencesAndTheTaskOfAnID()
+        Dim lo_recID As Guid = NewRecurrence("Weekly", 2, 1, "1")
+        Dim li_id As Integer = NewEvent("Series", 3, lo_recID)
+        clsEventHelper.gf_SyncEvents(False)
+
+        Dim lo_master As AppointmentItem = clsOutlookHelper.gf_ReccuringMasterAppointment(lo_recID.ToString)
+        Assert.Equal("Series " & Tag, lo_master.Subject)
+        Assert.NotEmpty(clsOutlookHelper.gf_GetReccuringAppointmentItems(lo_master))
+        ' An excluded id that merely contains the item's id does not exclude it.
+        Assert.Equal({1, 0}, {clsOutlookHelper.gf_GetAllAppointmentsExcept(li_id & "0").Count, clsOutlookHelper.gf_GetAllAppointmentsExcept(li_id.ToString).Count})
+        For i = 1 To 2
+            clsOutlookHelper.gf_CreateTask("Todo " & Tag, "", Start, False, Nothing, "", "", "T" & Tag)
+        Next
+        Assert.Single(Items("Todo", OlItemType.olTaskItem))
+        Assert.Equal(Date.MinValue, clsElriTecHelper.gf_GetRrecurrencePatternLastModifyDate(Guid.NewGuid))
+    End Sub
+
     <Theory>
     <InlineData("Weekly", 2, 2, "1|3|5", 0, 0, "olRecursWeekly 2 42 0 0", "Weekly 2 1|3|5 0")>
     <InlineData("Daily", 2, 1, "", 0, 0, "olRecursWeekly 1 62 0 0", "Weekly 2 1|2|3|4|5 0")>
     <InlineData("Monthly", 2, 1, "2", 3, 0, "olRecursMonthNth 1 4 3 0", "Monthly 2 2 3")>
     <InlineData("Yearly", 2, 1, "5", 5, 2, "olRecursYearNth 1 32 5 3", "Yearly 2 5 5")>
+    <InlineData("Yearly", 2, 1, "5", 5, 0, "olRecursYearNth 1 32 5 1", "Yearly 2 5 5")>
     Public Sub Rules_RecurrencePattern_MapsToOutlookAndBack(ls_pattern As String, li_type As Integer, li_frequency As Integer, ls_days As String, li_qualifier As Integer, li_month As Integer,
                                                            ls_outlook As String, ls_back As String)
         Dim lo_pattern As RecurrencePattern = Pattern(NewRecurrence(ls_pattern, li_type, li_frequency, ls_days, li_qualifier, li_month))

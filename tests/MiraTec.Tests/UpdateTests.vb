@@ -69,7 +69,7 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
-    Public Sub Start_WithoutArguments_OffersOnlyANewerBuildThenShowsTheVersion()
+    Public Sub Start_WithoutArguments_OffersOnlyANewerVersionThenShowsTheVersion()
         Offer("1", "0", "0")
         Buttons = New Queue(Of String)({"OK"})
         MiraTecTool.MainModule.Main({})
@@ -82,6 +82,13 @@ Public Class UpdateTests
         Assert.Equal(2, Dialogs.Count)
         Assert.Matches("Current Version is\s+1\.0\.0\s+Upgrade Version available = 1\.0\.5", Dialogs(0))
         Assert.Contains("Faster contact sync", Dialogs(0))
+
+        ' A new major version is offered although its build number is lower.
+        Dialogs.Clear()
+        Offer("2", "0", "0")
+        Buttons = New Queue(Of String)({"Close", "OK"})
+        MiraTecTool.MainModule.Main({})
+        Assert.Matches("Upgrade Version available = 2\.0\.0", Dialogs(0))
     End Sub
 
     <Fact>
