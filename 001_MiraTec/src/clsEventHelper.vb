@@ -356,7 +356,7 @@ Public Class clsEventHelper
     ''' <summary>
     ''' Builds an appointment and its recurrence from the event's recurrence row. The item is
     ''' created in the folder and saved, with attendees, only when saveNewOjbect is True. Nothing is
-    ''' returned when there is no recurrence row or when any step throws.
+    ''' returned when there is no recurrence row, or when any step throws (the error is reported).
     ''' </summary>
     Public Shared Function CreateRecurringAppointment(ByVal AoRecord As DataRow, Optional saveNewOjbect As Boolean = True, Optional ByRef outRecPatter As RecurrencePattern = Nothing) As AppointmentItem
         Try
