@@ -290,7 +290,6 @@ Public Class clsElriTecHelper
             Dim _addressidParameter As New OleDbParameter
             _addressidParameter.Value = _contactid
             _Cmd.Parameters.Add(_addressidParameter)
-            Dim addinxID As Integer = _Cmd.Parameters.Count
             Dim dt_arch_contact As New OleDbDataAdapter(_Cmd)
             Dim ArchiContactAddress As New DataTable("Archi_ContactAddress")
             dt_arch_contact.Fill(ArchiContactAddress)
@@ -483,9 +482,9 @@ Public Class clsElriTecHelper
                 .CommandType = CommandType.Text
             End With
             Dim dt As New OleDbDataAdapter(_Cmd)
-            Dim ArchiEvents As New DataTable("Archi_event_recurrence")
-            dt.Fill(ArchiEvents)
-            Return ArchiEvents
+            Dim ArchiEventRecurrence As New DataTable("Archi_event_recurrence")
+            dt.Fill(ArchiEventRecurrence)
+            Return ArchiEventRecurrence
         Else
             Return Nothing
         End If
@@ -511,10 +510,10 @@ Public Class clsElriTecHelper
                 .CommandText = "select convert(varchar(10)," + columnname + ") as  id from " + tablename + " order by " + columnname
                 .CommandType = CommandType.Text
             End With
-            Dim dt_event As New OleDbDataAdapter(_Cmd)
-            Dim ArchiEvents As New DataTable("Archi_Events")
-            dt_event.Fill(ArchiEvents)
-            Return ArchiEvents
+            Dim dt_archi As New OleDbDataAdapter(_Cmd)
+            Dim ArchiIDs As New DataTable("Archi_Events")
+            dt_archi.Fill(ArchiIDs)
+            Return ArchiIDs
         Else
             Return Nothing
         End If
@@ -604,10 +603,10 @@ Public Class clsElriTecHelper
                 .Parameters.Add(New OleDbParameter).Value = lf_GetFieldValue(address)
                 .Parameters.Add(New OleDbParameter).Value = lf_GetFieldValue(zip)
             End With
-            Dim dt_event As New OleDbDataAdapter(_Cmd)
-            Dim ArchiEvents As New DataTable("Archi_Contact")
-            dt_event.Fill(ArchiEvents)
-            Return ArchiEvents
+            Dim dt_contact As New OleDbDataAdapter(_Cmd)
+            Dim ArchiContact As New DataTable("Archi_Contact")
+            dt_contact.Fill(ArchiContact)
+            Return ArchiContact
         Else
             Return Nothing
         End If
@@ -733,16 +732,16 @@ Public Class clsElriTecHelper
     ''' <summary>
     ''' Check contactid 
     ''' </summary>
-    ''' <param name="ls_emailid"></param>
+    ''' <param name="ls_emailaddresses"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Shared Function gf_GetContactsIDByOnEmailID(ByVal ls_emailid As String) As DataTable
+    Public Shared Function gf_GetContactsIDByOnEmailID(ByVal ls_emailaddresses As String) As DataTable
         If clsAOGeneral.gf_OpenElriTecConnection Then
             Dim _Cmd As OleDbCommand = clsAOGeneral.gf_GetCommand
             With _Cmd
                 .CommandText = "select distinct convert(varchar(10),c.contact_id) as id, c.* from" _
                             & " contact c inner join address a on c.contact_id=a.contact_id " _
-                            & " inner join communications cm  on cm.address_id=a.address_id where cm.description in (" + lf_AddInListParameters(_Cmd, ls_emailid) + ")"
+                            & " inner join communications cm  on cm.address_id=a.address_id where cm.description in (" + lf_AddInListParameters(_Cmd, ls_emailaddresses) + ")"
                 .CommandType = CommandType.Text
                 .Transaction = Nothing
             End With
@@ -1069,7 +1068,7 @@ Public Class clsElriTecHelper
 
                 .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(ls_comments, 2990)
                 .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(ls_primarycom)
-                .Parameters.Add(New OleDb.OleDbParameter).Value = Convert.ToDateTime(ld_lastmodificationdate)
+                .Parameters.Add(New OleDb.OleDbParameter).Value = ld_lastmodificationdate
                 .Parameters.Add(New OleDb.OleDbParameter).Value = ls_contact_id
                 .ExecuteNonQuery()
             End With
@@ -1480,9 +1479,9 @@ Public Class clsElriTecHelper
             Return Nothing
         End If
     End Function
-    Public Shared Function gf_DeleteEvents(ByVal eventid As String) As Integer
-        If String.IsNullOrEmpty(eventid) Then
-            eventid = "0"
+    Public Shared Function gf_DeleteEvents(ByVal event_Recurrence_id As String) As Integer
+        If String.IsNullOrEmpty(event_Recurrence_id) Then
+            event_Recurrence_id = "0"
         End If
         If clsAOGeneral.gf_OpenElriTecConnection Then
             Dim _Cmd As OleDbCommand = clsAOGeneral.gf_GetCommand
@@ -1490,7 +1489,7 @@ Public Class clsElriTecHelper
                 .CommandText = "delete from event where event_Recurrence_id  =?"
                 .CommandType = CommandType.Text
                 .Transaction = Nothing
-                .Parameters.Add(New OleDb.OleDbParameter).Value = eventid
+                .Parameters.Add(New OleDb.OleDbParameter).Value = event_Recurrence_id
             End With
             Return _Cmd.ExecuteNonQuery()
         Else
@@ -1602,7 +1601,7 @@ Public Class clsElriTecHelper
                                    & "values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,1,?,?,?,?,?,?)"
                     End If
                 Else
-                    Dim durationinminute As Single = 0
+                    Dim durationinhours As Single = 0
                     If isreccurringevent Then
                         .CommandText = "insert into event(duration,event_id,description,name,event_type_id,start_time,end_time,start_datetime,end_datetime,create_date,event_date,ol_client_id,clc_assigned_contact,created_by_id,flag_progress_done,flag_all_day_event,clc_flag_outlook,flag_repeating_event, event_recurrence_id,modify_date,clc_project_number,clc_project_name,clc_project_name_full,project_id,event_type) " _
                                       & "values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,1,1,?,?,?,?,?,?,?)"
@@ -1612,18 +1611,18 @@ Public Class clsElriTecHelper
                     End If
 
                     If lb_alldayevent Then
-                        durationinminute = 24
+                        durationinhours = 24
                     Else
                         If li_duration = 0 Then
-                            durationinminute = 0
+                            durationinhours = 0
                         Else
-                            durationinminute = li_duration / 60
+                            durationinhours = li_duration / 60
                         End If
                     End If
-                    .Parameters.Add(New OleDb.OleDbParameter).Value = durationinminute
+                    .Parameters.Add(New OleDb.OleDbParameter).Value = durationinhours
                 End If
                 .CommandType = CommandType.Text
-                .CommandText = " SET IDENTITY_INSERT event ON " + Environment.NewLine.ToString() + .CommandText + Environment.NewLine.ToString() + " SET IDENTITY_INSERT event OFF "
+                .CommandText = " SET IDENTITY_INSERT event ON " + Environment.NewLine + .CommandText + Environment.NewLine + " SET IDENTITY_INSERT event OFF "
                 .Transaction = Nothing
                 .Parameters.Add(New OleDb.OleDbParameter).Value = li_event_id
                 .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(ls_desc, 900)
@@ -1942,8 +1941,7 @@ Public Class clsElriTecHelper
                 .Parameters.Add(New OleDb.OleDbParameter).Value = li_event_id
                 .Parameters.Add(New OleDb.OleDbParameter).Value = lf_GetFieldValue(address)
             End With
-            Dim cnt_ As Integer = Convert.ToInt32(_Cmd.ExecuteScalar())
-            Return cnt_
+            Return Convert.ToInt32(_Cmd.ExecuteScalar())
         Else
             Return 0
         End If
@@ -1963,7 +1961,7 @@ Public Class clsElriTecHelper
                     .CommandText = "select count(*) from  event_attendee  where event_id=" + li_event_id.ToString + " And contact_id=?"
                     .CommandType = CommandType.Text
                     .Transaction = Nothing
-                    .Parameters.Add(New OleDb.OleDbParameter).Value = li_contact_id.ToString
+                    .Parameters.Add(New OleDb.OleDbParameter).Value = li_contact_id
                 End With
                 If _Cmd.ExecuteScalar().ToString <> "0" Then
                     Exit Sub
@@ -2128,9 +2126,9 @@ Public Class clsElriTecHelper
                 .Parameters.Add(New OleDb.OleDbParameter).Value = emailid
             End With
             Dim dt_archi As New OleDbDataAdapter(_Cmd)
-            Dim ProjectDetail As New DataTable("ElriTec Project Detail")
-            dt_archi.Fill(ProjectDetail)
-            Return ProjectDetail
+            Dim ContactIDs As New DataTable("ElriTec Project Detail")
+            dt_archi.Fill(ContactIDs)
+            Return ContactIDs
         Else
             Return Nothing
         End If
@@ -2152,14 +2150,14 @@ Public Class clsElriTecHelper
             Return Nothing
         End If
     End Function
-    Public Shared Function gf_GetContactByEmailID(ByVal emailidslist As String) As DataTable
-        If String.IsNullOrEmpty(emailidslist) Then
+    Public Shared Function gf_GetContactByEmailID(ByVal emailaddresslist As String) As DataTable
+        If String.IsNullOrEmpty(emailaddresslist) Then
             Return New DataTable
         End If
         If clsAOGeneral.gf_OpenElriTecConnection Then
             Dim _Cmd As OleDbCommand = clsAOGeneral.gf_GetCommand
             With _Cmd
-                .CommandText = "select cm.contact_id,c.clc_contact_name_display,cm.description from communications cm inner join contact c  on cm.contact_id=c.contact_id where cm.description in ( " + lf_AddInListParameters(_Cmd, emailidslist) + " )"
+                .CommandText = "select cm.contact_id,c.clc_contact_name_display,cm.description from communications cm inner join contact c  on cm.contact_id=c.contact_id where cm.description in ( " + lf_AddInListParameters(_Cmd, emailaddresslist) + " )"
 
 
                 .Transaction = Nothing
@@ -2177,14 +2175,14 @@ Public Class clsElriTecHelper
         End If
     End Function
 
-    Public Shared Function gf_GetUserNameByID(ByVal contact_id As Guid) As String
+    Public Shared Function gf_GetUserNameByID(ByVal user_id As Guid) As String
         If clsAOGeneral.gf_OpenElriTecConnection Then
             Dim _Cmd As OleDbCommand = clsAOGeneral.gf_GetCommand
             With _Cmd
                 .CommandText = "(select u.clc_user_name from [user_table] u where u.user_id=?)"
                 .Transaction = Nothing
                 .CommandType = CommandType.Text
-                .Parameters.Add(New OleDb.OleDbParameter).Value = contact_id
+                .Parameters.Add(New OleDb.OleDbParameter).Value = user_id
 
             End With
             Dim obj As Object = (_Cmd.ExecuteScalar())
@@ -2234,9 +2232,9 @@ Public Class clsElriTecHelper
                 .Parameters.Add(New OleDb.OleDbParameter).Value = li_contact_id
 
             End With
-            Dim dt_archi_Event As New OleDbDataAdapter(_Cmd)
+            Dim dt_archi_contact As New OleDbDataAdapter(_Cmd)
             Dim ContactSinglerecord As New DataTable("Archi_SingleContact")
-            dt_archi_Event.Fill(ContactSinglerecord)
+            dt_archi_contact.Fill(ContactSinglerecord)
             Return ContactSinglerecord
         Else
             Return Nothing
@@ -2269,12 +2267,11 @@ Public Class clsElriTecHelper
                 .CommandType = CommandType.Text
                 .Parameters.Add(New OleDb.OleDbParameter).Value = li_emailid
             End With
-            Dim cntt As Integer = _Cmd.Parameters.Count
 
 
-            Dim dt_archi_Event As New OleDbDataAdapter(_Cmd)
+            Dim dt_archi_email As New OleDbDataAdapter(_Cmd)
             Dim ArchiSingleEmaildetil As New DataTable("Archi_Email")
-            dt_archi_Event.Fill(ArchiSingleEmaildetil)
+            dt_archi_email.Fill(ArchiSingleEmaildetil)
             Return ArchiSingleEmaildetil
         Else
             Return Nothing
@@ -2300,10 +2297,10 @@ Public Class clsElriTecHelper
                 .Parameters.Add(New OleDb.OleDbParameter).Value = li_mailID
             End With
 
-            Dim smydt_adpter As New OleDbDataAdapter(_Cmd)
+            Dim dt_archi As New OleDbDataAdapter(_Cmd)
             Dim dtt_contactdetail As New DataTable
 
-            smydt_adpter.Fill(dtt_contactdetail)
+            dt_archi.Fill(dtt_contactdetail)
             Return dtt_contactdetail
         Else
             Return Nothing
@@ -2348,9 +2345,9 @@ Public Class clsElriTecHelper
                 .CommandText += " And sync_id_outlook is not null"
                 .CommandType = CommandType.Text
             End With
-            Dim dt_archi_event As New OleDbDataAdapter(_Cmd)
+            Dim dt_archi As New OleDbDataAdapter(_Cmd)
             Dim SyncItemDetail As New DataTable
-            dt_archi_event.Fill(SyncItemDetail)
+            dt_archi.Fill(SyncItemDetail)
             Return SyncItemDetail
         Else
             Return Nothing
@@ -2562,7 +2559,6 @@ Public Class clsElriTecHelper
     End Sub
     Public Shared Sub gf_CreateProjectDocument(ByVal document_id As Guid, ByVal project_id As Guid, ByVal ol_client_id As Integer)
         If clsAOGeneral.gf_OpenElriTecConnection Then
-            Dim _ArchicOnnection As OleDbConnection = clsAOGeneral.ElriTecConnection
 
             Dim _Cmd As OleDbCommand = clsAOGeneral.gf_GetCommand
             With _Cmd
