@@ -14,7 +14,7 @@ Public Class clsAOGeneral
     ''' All item state is shared by the class, so only one Outlook item is tracked at a time.
     ''' </summary>
     Protected Shared go_ItemType As OlItemType
-    Protected Shared gi_ItemType As enm_RecordType = enm_RecordType.EditedRecord
+    Protected Shared gi_RecordType As enm_RecordType = enm_RecordType.EditedRecord
     Protected Shared gi_ItemID As Integer = Nothing
 
     Protected Shared go_ContactItem As ContactItem
@@ -214,7 +214,7 @@ Public Class clsAOGeneral
 
     Public Shared Property gs_EditedRecordMessage As Object
         Get
-            Return CType(ls_EditedRecordMessage, String)
+            Return ls_EditedRecordMessage
         End Get
         Set(ByVal value As Object)
             ls_EditedRecordMessage = CType(value, String)
@@ -223,7 +223,7 @@ Public Class clsAOGeneral
 
     Public Shared Property gs_NewRecordSaveMessage As Object
         Get
-            Return CType(ls_NewRecordSaveMessage, String)
+            Return ls_NewRecordSaveMessage
         End Get
         Set(ByVal value As Object)
             ls_NewRecordSaveMessage = CType(value, String)
@@ -259,10 +259,10 @@ Public Class clsAOGeneral
                 End If
             End If
             '***********
-            Dim ls_var As String = clsElriTecHelper.gf_GetEOVersion
+            Dim ls_eoVersion As String = clsElriTecHelper.gf_GetEOVersion
             ' Version "1" switches every folder name and the dialog title to the EngineerOffice
             ' set.
-            If Not String.IsNullOrEmpty(ls_var) AndAlso ls_var.Trim = "1" Then
+            If Not String.IsNullOrEmpty(ls_eoVersion) AndAlso ls_eoVersion.Trim = "1" Then
                 'if its a EO dataabse then run the folders for EO
                 ApplicationFolderNameInOutlook = "EngineerOffice"
                 ls_archiEamilFolderNameInOutlook = "EngineerOffice"
@@ -352,7 +352,7 @@ Public Class clsAOGeneral
             Try
                 ' One Outlook instance is created and cached for the process, and failing to
                 ' create it ends the application.
-                ls_OutlookApp = CType(New ApplicationClass, Application)
+                ls_OutlookApp = New ApplicationClass
             Catch ex As System.Exception
                 OnAOOutlookErrorEvnt("gf_OutLookApplication", New AOOutlookErrArgs(ex.ToString))
 
@@ -383,9 +383,9 @@ Public Class clsAOGeneral
         ' gs_OutlookBaseFolderName and is created there if it is missing.
         For Each lo_Mf As Microsoft.Office.Interop.Outlook.MAPIFolder In lo_Folders
             If lo_Mf.Name = gs_OutlookBaseFolderName Then
-                lo_DestFolder = (From [of] In lo_Mf.Folders
-                            Where [of].name = ApplicationFolderName
-                            Select [of]).DefaultIfEmpty.First
+                lo_DestFolder = (From fld In lo_Mf.Folders
+                            Where fld.name = ApplicationFolderName
+                            Select fld).DefaultIfEmpty.First
                 If lo_DestFolder Is Nothing Then
                     lo_DestFolder = lo_Mf.Folders.Add(ApplicationFolderName, OlDefaultFolders.olFolderInbox)
                 Else
@@ -401,9 +401,9 @@ Public Class clsAOGeneral
                 ' first loop.
                 If lo_Mf.Name.ToUpper.Trim = "Outlook Data File".ToUpper.Trim Then
                     gs_OutlookBaseFolderName = "Outlook Data File"
-                    lo_DestFolder = (From [of] In lo_Mf.Folders
-                                     Where [of].name = ApplicationFolderName
-                                     Select [of]).DefaultIfEmpty.First
+                    lo_DestFolder = (From fld In lo_Mf.Folders
+                                     Where fld.name = ApplicationFolderName
+                                     Select fld).DefaultIfEmpty.First
                     If lo_DestFolder Is Nothing Then
                         lo_DestFolder = lo_Mf.Folders.Add(ApplicationFolderName, OlDefaultFolders.olFolderInbox)
                     Else
@@ -472,9 +472,9 @@ Public Class clsAOGeneral
     'Purpose: To get the dialog result to save changes or not.
     Private Shared Function lf_GetMessagePrompt() As String
         ' New records get the save question and edited ones the save-changes question.
-        If gi_ItemType = enm_RecordType.NewRecord Then
+        If gi_RecordType = enm_RecordType.NewRecord Then
             Return CType(gs_NewRecordSaveMessage, String)
-        ElseIf gi_ItemType = enm_RecordType.EditedRecord Then
+        ElseIf gi_RecordType = enm_RecordType.EditedRecord Then
             Return CType(gs_EditedRecordMessage, String)
         Else
             Return String.Empty
@@ -503,7 +503,7 @@ Public Class clsAOGeneral
                     lo_dialogresult = lf_GetDialogResult()
                     If lo_dialogresult = MsgBoxResult.Yes Then
                         go_ContactItem.UserProperties("ArchiOS").Value = "SAVE"
-                        gi_ItemType = enm_RecordType.EditedRecord
+                        gi_RecordType = enm_RecordType.EditedRecord
                         go_ContactItem.Save()
                     ElseIf lo_dialogresult = MsgBoxResult.No Then
                         ' The flag is set before this Save so that lf_ItemSaved, which checks it
@@ -575,7 +575,7 @@ Public Class clsAOGeneral
                     go_AOContact.save()
                     lf_SetObjectProperties(go_ContactItem, "ArchiOS", "SAVE")
                     lf_SetObjectProperties(go_ContactItem, "Type", "OLD")
-                    gi_ItemType = enm_RecordType.EditedRecord
+                    gi_RecordType = enm_RecordType.EditedRecord
 
 
                 End If
@@ -585,9 +585,9 @@ Public Class clsAOGeneral
                     Dim lguid_UserId As Guid
                     Dim Ls_oname As String
                     Dim lS_subject As String
-                    Dim lS_Type As String
+                    Dim lS_ProjectNumber As String
                     Dim lS_AttID As Guid
-                    Dim lS_Component As String
+                    Dim lS_ProjectName As String
                     lS_AttID = Guid.Empty
                     ' Owner name rule: several recipients give "<Multiple>". One recipient gives
                     ' the matching contact's name, or "<None>" when the address is unknown. No
@@ -604,23 +604,23 @@ Public Class clsAOGeneral
                     Else
                         Ls_oname = String.Empty
                     End If
-                    'Get the type and component
+                    'Get the project number and name
                     Try
                         lS_subject = go_Appointment.Subject
 
                         ' Only a ':' triggers parsing. Subjects without one go to the database
-                        ' whole, and Type and Component stay Nothing.
+                        ' whole, and project number and name stay Nothing.
                         If go_Appointment.Subject.Contains(":") Then
                             If lS_subject.Length > 0 Then
-                                ' Expects subjects shaped like "[Meeting][Design]:Review plans",
-                                ' which gives Type "Meeting", Component "Design" and subject
+                                ' Expects subjects shaped like "[P1][Tower]:Review plans",
+                                ' which gives project number "P1", name "Tower" and subject
                                 ' "Review plans". A subject with ':' but another shape throws
                                 ' inside this Try and keeps whatever was parsed before the
                                 ' failure.
-                                lS_Type = lS_subject.Substring(1, lS_subject.IndexOf("]", 1) - 1)
-                                lS_Component = lS_subject.Substring(lS_subject.IndexOf("]") + 2)
-                                If lS_Component.Length > 0 Then
-                                    lS_Component = lS_Component.Substring(0, lS_Component.IndexOf("]"))
+                                lS_ProjectNumber = lS_subject.Substring(1, lS_subject.IndexOf("]", 1) - 1)
+                                lS_ProjectName = lS_subject.Substring(lS_subject.IndexOf("]") + 2)
+                                If lS_ProjectName.Length > 0 Then
+                                    lS_ProjectName = lS_ProjectName.Substring(0, lS_ProjectName.IndexOf("]"))
                                 End If
 
                                 lS_subject = lS_subject.Substring(lS_subject.IndexOf(":") + 1)
@@ -641,14 +641,14 @@ Public Class clsAOGeneral
                     clsElriTecHelper.gf_UpdateEvent(gi_ItemID, lS_subject, go_Appointment.Body, go_Appointment.Start, _
                                                               go_Appointment.Start, go_Appointment.End, go_Appointment.CreationTime, CStr(False), _
                                                               go_Appointment.LastModificationTime, go_Appointment.AllDayEvent, _
-                                                             go_Appointment.Duration, Ls_oname, False, lS_Type, lS_Component)
+                                                             go_Appointment.Duration, Ls_oname, False, lS_ProjectNumber, lS_ProjectName)
 
                     ' Appointments get the flags rewritten only when they already carry an ArchiOS
                     ' property. Tasks and contacts have the properties added if missing.
                     If Not go_Appointment.UserProperties("ArchiOS") Is Nothing Then
                         lf_SetObjectProperties(go_Appointment, "ArchiOS", "SAVE")
                         lf_SetObjectProperties(go_Appointment, "Type", "OLD")
-                        gi_ItemType = enm_RecordType.EditedRecord
+                        gi_RecordType = enm_RecordType.EditedRecord
                     End If
 
                     lguid_UserId = GlobalUserID
@@ -673,8 +673,8 @@ Public Class clsAOGeneral
                 If go_Task.Saved = False OrElse gb_syncprocess = True Then
                     Dim Ls_oname As String
                     Dim lS_subject As String
-                    Dim lS_Type As String
-                    Dim lS_Component As String
+                    Dim lS_ProjectNumber As String
+                    Dim lS_ProjectName As String
 
                     If go_Task.Recipients.Count > 1 Then
                         Ls_oname = "<Multiple>"
@@ -689,18 +689,18 @@ Public Class clsAOGeneral
                     Else
                         Ls_oname = String.Empty
                     End If
-                    'Get the type and component
+                    'Get the project number and name
                     Try
                         lS_subject = go_Task.Subject
                         If lS_subject.Contains(":") Then
                             If lS_subject.Length > 0 Then
-                                ' Same "[Type][Component]:text" layout as appointments.
-                                ' "[Call][Site]:Check roof" gives Type "Call", Component "Site"
+                                ' Same "[number][name]:text" layout as appointments.
+                                ' "[P1][Tower]:Check roof" gives number "P1", name "Tower"
                                 ' and subject "Check roof".
-                                lS_Type = lS_subject.Substring(1, lS_subject.IndexOf("]", 1) - 1)
-                                lS_Component = lS_subject.Substring(lS_subject.IndexOf("]") + 2)
-                                If lS_Component.Length > 0 Then
-                                    lS_Component = lS_Component.Substring(0, lS_Component.IndexOf("]"))
+                                lS_ProjectNumber = lS_subject.Substring(1, lS_subject.IndexOf("]", 1) - 1)
+                                lS_ProjectName = lS_subject.Substring(lS_subject.IndexOf("]") + 2)
+                                If lS_ProjectName.Length > 0 Then
+                                    lS_ProjectName = lS_ProjectName.Substring(0, lS_ProjectName.IndexOf("]"))
                                 End If
 
                                 lS_subject = lS_subject.Substring(lS_subject.IndexOf(":") + 1)
@@ -714,22 +714,22 @@ Public Class clsAOGeneral
                     clsElriTecHelper.gf_UpdateEvent(gi_ItemID, lS_subject, go_Task.Body, _
                                                              go_Task.StartDate, go_Task.StartDate, go_Task.DueDate, go_Task.CreationTime, CStr(go_Task.Complete), _
                                                               go_Task.LastModificationTime, False, _
-                                                             1, Ls_oname, True, lS_Type, lS_Component)
+                                                             1, Ls_oname, True, lS_ProjectNumber, lS_ProjectName)
 
 
                     lf_SetObjectProperties(go_Task, "ArchiOS", "SAVE")
                     lf_SetObjectProperties(go_Task, "Type", "OLD")
-                    gi_ItemType = enm_RecordType.EditedRecord
+                    gi_RecordType = enm_RecordType.EditedRecord
 
 
-                    Dim lI_olClientID As Guid = Guid.Empty
-                    Dim ls_userid As Integer = GlobalOlClientID
+                    Dim lS_AttID As Guid = Guid.Empty
+                    Dim li_clientID As Integer = GlobalOlClientID
                     For Each lr_recipient As Recipient In go_Task.Recipients
                         'go through all recipients and decide on insertion on the account
                         If clsElriTecHelper.gf_UpdateEventAttendee(gi_ItemID, lr_recipient.Address) = 0 Then
-                            lI_olClientID = clsElriTecHelper.gf_GetContactIDByEmail(lr_recipient.Address)
-                            If Not lI_olClientID = Guid.Empty Then
-                                clsElriTecHelper.gf_CreaterNewEventAttendee(Guid.NewGuid(), gi_ItemID, CStr(ls_userid), lI_olClientID.ToString, lr_recipient.Address, False)
+                            lS_AttID = clsElriTecHelper.gf_GetContactIDByEmail(lr_recipient.Address)
+                            If Not lS_AttID = Guid.Empty Then
+                                clsElriTecHelper.gf_CreaterNewEventAttendee(Guid.NewGuid(), gi_ItemID, CStr(li_clientID), lS_AttID.ToString, lr_recipient.Address, False)
                             End If
                         End If
                     Next
@@ -815,21 +815,21 @@ Public Class clsAOGeneral
 
 
     Public Shared Function gf_GetLastSyncDate(ByVal ItemType As OlItemType) As DateTime
-        Dim ldt_inftn As Date = Nothing
+        Dim ldt_lastsync As Date = Nothing
         Select Case ItemType
             Case OlItemType.olAppointmentItem, OlItemType.olTaskItem
-                ldt_inftn = clsElriTecHelper.gf_GetSyncDate(GlobalUserID, "event")
+                ldt_lastsync = clsElriTecHelper.gf_GetSyncDate(GlobalUserID, "event")
             Case OlItemType.olContactItem
-                ldt_inftn = clsElriTecHelper.gf_GetSyncDate(GlobalUserID, "contact")
+                ldt_lastsync = clsElriTecHelper.gf_GetSyncDate(GlobalUserID, "contact")
             Case OlItemType.olMailItem
-                ldt_inftn = clsElriTecHelper.gf_GetSyncDate(GlobalUserID, "email")
+                ldt_lastsync = clsElriTecHelper.gf_GetSyncDate(GlobalUserID, "email")
         End Select
         ' A stored date equal to the default Date value counts as never synced, and the start
         ' point becomes five years before now.
-        If DateTime.Compare(ldt_inftn, Nothing) = 0 Then
-            ldt_inftn = DateTime.Now.AddYears(-5)
+        If DateTime.Compare(ldt_lastsync, Nothing) = 0 Then
+            ldt_lastsync = DateTime.Now.AddYears(-5)
         End If
-        Return ldt_inftn
+        Return ldt_lastsync
     End Function
 
     ''' <summary>
@@ -918,7 +918,7 @@ Public Class clsAOGeneral
     Protected Shared Function lf_GetOutlookItemID(ByVal item_id As Object, ByVal itemtype As OlItemType, Optional ByVal strongtype As Boolean = False, Optional ByVal itemOutlookID As String = "") As Object
         Dim ls_tbl As String
         Dim ls_refID As String = String.Empty
-        Dim lo_item As Object = Nothing
+        Dim lo_searchfolder As Object = Nothing
         Dim lg_evttype As gEventType
         Select Case itemtype
             Case OlItemType.olAppointmentItem
@@ -949,34 +949,34 @@ Public Class clsAOGeneral
                     ' collection is sorted by [Start], so these two steps stay in this order.
                     lItems.IncludeRecurrences = True
                     lItems.Sort("[Start]")
-                    Dim lo_rnd_othr As Object = (From [of] In lItems
-                                        Where [of].UserProperties.Find("OUTLOOKID") IsNot Nothing AndAlso [of].UserProperties.Find("OUTLOOKID").value.ToString = ls_refID
-                                        Select [of]).DefaultIfEmpty.First
+                    Dim lo_appointment As Object = (From t In lItems
+                                        Where t.UserProperties.Find("OUTLOOKID") IsNot Nothing AndAlso t.UserProperties.Find("OUTLOOKID").value.ToString = ls_refID
+                                        Select t).DefaultIfEmpty.First
                     ' A calendar match is returned; otherwise the tasks folder is searched below.
-                    If Not lo_rnd_othr Is Nothing Then
-                        Return lo_rnd_othr
+                    If Not lo_appointment Is Nothing Then
+                        Return lo_appointment
                     Else
-                        lo_item = gf_GetArchiFolder(OlItemType.olTaskItem)
+                        lo_searchfolder = gf_GetArchiFolder(OlItemType.olTaskItem)
                     End If
                 ElseIf lg_evttype = gEventType.Todo Then
-                    lo_item = gf_GetArchiFolder(OlItemType.olTaskItem)
+                    lo_searchfolder = gf_GetArchiFolder(OlItemType.olTaskItem)
                 End If
             Case OlItemType.olTaskItem
                 'Same
                 ls_tbl = "user_sync_event"
-                lo_item = gf_GetArchiFolder(OlItemType.olTaskItem)
+                lo_searchfolder = gf_GetArchiFolder(OlItemType.olTaskItem)
             Case OlItemType.olContactItem
                 ls_tbl = "user_sync_contact"
-                lo_item = gf_GetArchiFolder(OlItemType.olContactItem)
+                lo_searchfolder = gf_GetArchiFolder(OlItemType.olContactItem)
             Case OlItemType.olMailItem
                 ls_tbl = "user_sync_email"
                 ' For mail, item_id must hold a Guid.
                 Dim lid_emailid As Guid = item_id
-                lo_item = clsEmail.gf_GetMailFolder(lid_emailid, Nothing, False)
+                lo_searchfolder = clsEmail.gf_GetMailFolder(lid_emailid, Nothing, False)
         End Select
-        ' lo_item is Nothing when the separate-folder option for that type is off, because
+        ' lo_searchfolder is Nothing when the separate-folder option for that type is off, because
         ' gf_GetArchiFolder then returns Nothing.
-        If lo_item Is Nothing Then
+        If lo_searchfolder Is Nothing Then
             Return Nothing
         End If
         If Not String.IsNullOrEmpty(itemOutlookID) Then
@@ -987,13 +987,10 @@ Public Class clsAOGeneral
         ' A blank reference gives Nothing without a search. Otherwise the result is the first item
         ' whose OUTLOOKID equals the reference exactly, or Nothing.
         If Not String.IsNullOrEmpty(ls_refID.Trim) Then
-            Dim lo_folder As MAPIFolder = lo_item
-            Dim lo_item_rnd As Object = Nothing
-            lo_item_rnd = (From [of] In lo_folder.Items
-                        Where [of].UserProperties.Find("OUTLOOKID") IsNot Nothing AndAlso [of].UserProperties.Find("OUTLOOKID").Value.ToString = ls_refID
-                        Select [of]).DefaultIfEmpty.First
-
-            Return lo_item_rnd
+            Dim lo_folder As MAPIFolder = lo_searchfolder
+            Return (From t In lo_folder.Items
+                        Where t.UserProperties.Find("OUTLOOKID") IsNot Nothing AndAlso t.UserProperties.Find("OUTLOOKID").Value.ToString = ls_refID
+                        Select t).DefaultIfEmpty.First
         Else
             Return Nothing
         End If
@@ -1004,9 +1001,8 @@ Public Class clsAOGeneral
 
 
     'This purpose of this function to get the object fields filled from ElriTec if the object is not null
-    Public Shared Sub gf_FillObjectProperties(ByRef _Objtype As Object, ByVal _datarow As DataRow)
-        Dim myType As Type = _Objtype.GetType()
-        Dim props As PropertyInfo() = myType.GetProperties()
+    Public Shared Sub gf_FillObjectProperties(ByRef _object As Object, ByVal _datarow As DataRow)
+        Dim myType As Type = _object.GetType()
         ' Copies each non-null column into the public property with the same name and exact case.
         ' Columns with no matching property are skipped, and a value of the wrong type makes
         ' SetValue throw.
@@ -1017,7 +1013,7 @@ Public Class clsAOGeneral
             Dim propname As String = col.ColumnName
             Dim p As PropertyInfo = myType.GetProperty(propname)
             If Not p Is Nothing Then
-                p.SetValue(_Objtype, _datarow(col), Nothing)
+                p.SetValue(_object, _datarow(col), Nothing)
             End If
         Next
     End Sub
@@ -1158,34 +1154,34 @@ Public Class clsAOGeneral
             Dim ln_hour As Integer
             Dim ln_minute As Integer
             Dim ln_second As Integer
-            Dim lS_miliSecond As Integer
+            Dim ln_millisecond As Integer
 
             Dim ls_zoneid As String
-            For Each li_time In lda_timestring
+            For Each ls_entry In lda_timestring
 
-                Select Case li_time.Split(":")(0)
+                Select Case ls_entry.Split(":")(0)
                     Case "ZONEID"
-                        ls_zoneid = li_time.Split(":")(1)
+                        ls_zoneid = ls_entry.Split(":")(1)
                     Case "YEAR"
-                        ln_year = li_time.Split(":")(1)
+                        ln_year = ls_entry.Split(":")(1)
                     Case "MONTH"
-                        ln_month = li_time.Split(":")(1)
+                        ln_month = ls_entry.Split(":")(1)
                     Case "DAY"
-                        ln_day = li_time.Split(":")(1)
+                        ln_day = ls_entry.Split(":")(1)
                     Case "HOUR"
-                        ln_hour = li_time.Split(":")(1)
+                        ln_hour = ls_entry.Split(":")(1)
                     Case "MINUTE"
-                        ln_minute = li_time.Split(":")(1)
+                        ln_minute = ls_entry.Split(":")(1)
                     Case "SECOND"
-                        ln_second = li_time.Split(":")(1)
+                        ln_second = ls_entry.Split(":")(1)
                     Case "MILLISECOND"
-                        lS_miliSecond = li_time.Split(":")(1)
+                        ln_millisecond = ls_entry.Split(":")(1)
                 End Select
             Next
 
             ' A missing YEAR, MONTH or DAY stays 0, so this constructor throws and the offset is
             ' reset.
-            lda_time = New DateTime(ln_year, ln_month, ln_day, ln_hour, ln_minute, ln_second, lS_miliSecond)
+            lda_time = New DateTime(ln_year, ln_month, ln_day, ln_hour, ln_minute, ln_second, ln_millisecond)
             ldt_clientime = DateTime.Now
             ' The offset is the client clock minus the server clock. A server time of 10:00:00
             ' read while the client shows 10:00:30 gives +30 seconds.

@@ -59,14 +59,14 @@ Public Class clsContactHelper
             Dim lf_IDList = Function(ids As IEnumerable(Of String)) String.Join(",", ids.Select(Function(s) "'" & s.Replace("'", "''") & "'"))
             Dim ls_AOContactIDs As String = lf_IDList(From r As DataRow In ldt_synced.Rows Select id = r("contact_id").ToString)
             Dim ls_modifiedIDs() As String = Nothing
-            Dim ls_outlookIDs() As String = Nothing
+            Dim ls_archiIDs() As String = Nothing
             Dim li_total, li_new As Long
             Dim lo_newcontacts As List(Of Outlook.ContactItem) = Nothing
-            clsOutlookHelper.gf_OutlookContactParameters(ls_modifiedIDs, li_total, li_new, ls_AOContactIDs, lo_newcontacts, ls_outlookIDs, ldt_lastsync)
+            clsOutlookHelper.gf_OutlookContactParameters(ls_modifiedIDs, li_total, li_new, ls_AOContactIDs, lo_newcontacts, ls_archiIDs, ldt_lastsync)
             Dim lo_linkedIDs As List(Of String) = clsOutlookHelper.gf_GetSynedIDlist(Outlook.OlItemType.olContactItem)
             Dim lo_items As List(Of Object) = (From o In gf_GetArchiFolder(Outlook.OlItemType.olContactItem).Items Select o).ToList
             ' ElriTec to Outlook: an item already linked is merged as an update.
-            Dim ldt_contacts As DataTable = clsElriTecHelper.gf_GetContacts(GlobalUserID, ldt_lastsync, lf_IDList(ls_outlookIDs), lf_IDList(ls_modifiedIDs))
+            Dim ldt_contacts As DataTable = clsElriTecHelper.gf_GetContacts(GlobalUserID, ldt_lastsync, lf_IDList(ls_archiIDs), lf_IDList(ls_modifiedIDs))
             Dim li_pos As Integer = 0
             For Each lo_row As DataRow In ldt_contacts.Rows
                 li_pos += 1

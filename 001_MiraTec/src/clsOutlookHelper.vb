@@ -30,10 +30,10 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
                 ' first-level subfolders are not read.
                 For Each subfolder As Outlook.MAPIFolder In ao_archifolder.Folders
                     If subfolder.DefaultItemType = Outlook.OlItemType.olMailItem Then
-                        For Each maftrfolder As Outlook.MAPIFolder In subfolder.Folders
+                        For Each subsubfolder As Outlook.MAPIFolder In subfolder.Folders
                             ' Convert.ToString turns a property value of Nothing into an empty
                             ' string, so such items still add an entry to the list.
-                            Dim lo_maillist As List(Of String) = (From t In maftrfolder.Items
+                            Dim lo_maillist As List(Of String) = (From t In subsubfolder.Items
                                                                   Where t.UserProperties("OUTLOOKID") IsNot Nothing
                                                                   Select Convert.ToString(t.UserProperties("OUTLOOKID").value)).ToList
                             If lo_maillist IsNot Nothing AndAlso lo_maillist.Count > 0 Then
@@ -79,8 +79,8 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
                     If subfolder.DefaultItemType <> Outlook.OlItemType.olMailItem Then
 
                     Else
-                        For Each supsubfolder As Outlook.MAPIFolder In subfolder.Folders
-                            Dim lo_item As Object = (From t In supsubfolder.Items
+                        For Each subsubfolder As Outlook.MAPIFolder In subfolder.Folders
+                            Dim lo_item As Object = (From t In subsubfolder.Items
                                     Where t.UserProperties("OUTLOOKID") IsNot Nothing AndAlso
                                             t.UserProperties("OUTLOOKID").value.ToString = Outlooid
                                             Select t).FirstOrDefault
@@ -196,7 +196,7 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
     ''' </summary>
     Public Shared Sub gf_OutlookContactParameters(ByRef outlookmodifiedrecordids() As String, ByRef totalcontacts As Long, ByRef noofnewcontact As Long, ByVal aocontactidlist As String,
                                                   ByRef newcontactlist As List(Of Outlook.ContactItem),
-                                               ByRef outlookIdlist() As String, ByVal syncstartDate As Date)
+                                               ByRef archiIdlist() As String, ByVal syncstartDate As Date)
 
         Dim _outlook As Outlook.Application = gf_OutLookApplication()
         Dim _namespace As Outlook.NameSpace = _outlook.GetNamespace("mapi")
@@ -207,18 +207,16 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
         If ao_archifolder Is Nothing Then
             ao_archifolder = _namespace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderContacts)
         End If
-        ' Count is converted to text and parsed back into the ByRef output. For an item count this
-        ' parse always succeeds.
-        Long.TryParse(ao_archifolder.Items.Count, totalcontacts)
+        totalcontacts = ao_archifolder.Items.Count
         ' A contact counts as new when it has no Type tag, or when its ArchiID is not found in
         ' aocontactidlist. OrElse makes sure ArchiID is only read on contacts that carry Type.
         newcontactlist = (From t In ao_archifolder.Items
                           Where t.UserProperties("Type") Is Nothing OrElse t.UserProperties("ArchiID") Is Nothing OrElse
                                 aocontactidlist.Contains(t.UserProperties("ArchiID").Value.ToString) = False
                           Select CType(t, Outlook.ContactItem)).ToList
-        Long.TryParse(newcontactlist.Count, noofnewcontact)
+        noofnewcontact = newcontactlist.Count
         ' Only contacts with a Type tag and a non-empty ArchiID are listed.
-        outlookIdlist = (From t In ao_archifolder.Items
+        archiIdlist = (From t In ao_archifolder.Items
                          Where t.UserProperties("Type") IsNot Nothing AndAlso t.UserProperties("ArchiID") IsNot Nothing AndAlso
                                Not String.IsNullOrEmpty(t.UserProperties("ArchiID").Value.ToString)
                          Select CStr(t.UserProperties("ArchiID").Value)).ToArray
@@ -245,10 +243,10 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
                 ' of the archive folder itself.
                 AOOutlookSyncInPrograss.Invoke("checking new emails", ao_archifolder.Items.Count, li_index)
                 li_index += 1
-                For Each maftrfolder As Outlook.MAPIFolder In subfolder.Folders
+                For Each subsubfolder As Outlook.MAPIFolder In subfolder.Folders
                     ' A mail is taken when its OUTLOOKID is set but not in outlooksyncid, when it
                     ' has no OUTLOOKID, or when its modification day is on or after syncdate.
-                    Dim emaillist As List(Of Object) = (From t In maftrfolder.Items
+                    Dim emaillist As List(Of Object) = (From t In subsubfolder.Items
                                                         Where (t.UserProperties("OUTLOOKID") IsNot Nothing AndAlso
                                                                Not String.IsNullOrEmpty(t.UserProperties("OUTLOOKID").Value.ToString) AndAlso
                                                                outlooksyncid.Contains(t.UserProperties("OUTLOOKID").Value.ToString) = False) OrElse
@@ -289,16 +287,16 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
                 ' Same progress call as in gf_GetAllEmails: one step per mail subfolder.
                 AOOutlookSyncInPrograss.Invoke("checking new emails", ao_archifolder.Items.Count, li_index)
                 li_index += 1
-                For Each maftrfolder As Outlook.MAPIFolder In subfolder.Folders
+                For Each subsubfolder As Outlook.MAPIFolder In subfolder.Folders
                     ' Restrict is skipped for empty folders. A helper entry is added only when at
                     ' least one item passes the filter.
-                    If maftrfolder.items.count > 0 Then
-                        lo_emailitems = maftrfolder.Items.Restrict(ls_restrictnodification)
+                    If subsubfolder.items.count > 0 Then
+                        lo_emailitems = subsubfolder.Items.Restrict(ls_restrictnodification)
 
                         If lo_emailitems.Count > 0 Then
                             lo_syncemailhelper = New clsEmailSyncHelper
                             lo_syncemailhelper.BaseFolder = subfolder.Name
-                            lo_syncemailhelper.EmailParentFolder = maftrfolder.Name
+                            lo_syncemailhelper.EmailParentFolder = subsubfolder.Name
                             lo_syncemailhelper.EamilCollection = lo_emailitems
                             lo_emaillist.Add(lo_syncemailhelper)
                         End If
@@ -460,8 +458,7 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
         Dim recPatt As Outlook.RecurrencePattern = lo_masterTask.GetRecurrencePattern()
         Dim ldt_startDate As Date = recPatt.PatternStartDate
         Dim lo_sharedItems As Outlook.Items
-        Dim ldt_datevalue As Date = DateTime.Now
-        ldt_enddate = ldt_datevalue.AddMonths(1)
+        ldt_enddate = DateTime.Now.AddMonths(1)
         If recPatt.NoEndDate = False Then
             ldt_enddate = recPatt.PatternEndDate
         End If
@@ -485,21 +482,20 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
     ''' <summary>
     ''' Function to get recuring appointments (events)
     ''' </summary>
-    ''' <param name="lo_masterTask">master APpointment</param>
+    ''' <param name="lo_masterAppointment">master appointment</param>
     ''' <returns>returns list of appointments</returns>
     ''' <remarks></remarks>
-    Public Shared Function gf_GetReccuringAppointmentItems(ByVal lo_masterTask As Outlook.AppointmentItem) As List(Of Outlook.AppointmentItem)
+    Public Shared Function gf_GetReccuringAppointmentItems(ByVal lo_masterAppointment As Outlook.AppointmentItem) As List(Of Outlook.AppointmentItem)
         ' A non-recurring master gives Nothing, not an empty list.
-        If lo_masterTask.IsRecurring = False Then Return Nothing
+        If lo_masterAppointment.IsRecurring = False Then Return Nothing
         Dim lo_archifolder As Outlook.MAPIFolder
         Dim ls_searchstring As String
         Dim ldt_enddate As Date
-        Dim recPatt As Outlook.RecurrencePattern = lo_masterTask.GetRecurrencePattern()
+        Dim recPatt As Outlook.RecurrencePattern = lo_masterAppointment.GetRecurrencePattern()
         Dim ldt_startDate As Date = recPatt.PatternStartDate
         Dim lo_sharedItems As Outlook.Items
-        Dim ldt_datevalue As Date = DateTime.Now
         ' With no end date, the search window ends one month after the current time.
-        ldt_enddate = ldt_datevalue.AddMonths(1)
+        ldt_enddate = DateTime.Now.AddMonths(1)
         ' A finite series uses its pattern end date as the window end.
         If recPatt.NoEndDate = False Then
             ldt_enddate = recPatt.PatternEndDate
@@ -516,10 +512,10 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
 
         Return (From lst In lo_sharedItems.Restrict(ls_searchstring)
                Where lst.IsRecurring AndAlso
-               lst.GetRecurrencePattern.Interval = lo_masterTask.GetRecurrencePattern.Interval AndAlso
-               lst.GetRecurrencePattern.Occurrences = lo_masterTask.GetRecurrencePattern.Occurrences AndAlso
-               lst.GetRecurrencePattern.StartTime = lo_masterTask.GetRecurrencePattern.StartTime AndAlso
-               lst.GetRecurrencePattern.EndTime = lo_masterTask.GetRecurrencePattern.EndTime
+               lst.GetRecurrencePattern.Interval = lo_masterAppointment.GetRecurrencePattern.Interval AndAlso
+               lst.GetRecurrencePattern.Occurrences = lo_masterAppointment.GetRecurrencePattern.Occurrences AndAlso
+               lst.GetRecurrencePattern.StartTime = lo_masterAppointment.GetRecurrencePattern.StartTime AndAlso
+               lst.GetRecurrencePattern.EndTime = lo_masterAppointment.GetRecurrencePattern.EndTime
                Select CType(lst, Outlook.AppointmentItem)).ToList
 
 
@@ -927,7 +923,6 @@ Public Class clsOutlookHelper : Inherits clsAOGeneral
     ''' <param name="ls_EmailID">Archi Email ID</param>
     ''' <returns>If Success, True else false</returns>
     Public Shared Function gf_ShowEmailDetailByID(ByVal ls_EmailID As Guid) As Boolean
-        Dim _item As Outlook.MailItem = Nothing
         Dim as_namespace As String = String.Empty
         Dim lb_deleted As Boolean = False
         Dim sharedFolder As Outlook.MAPIFolder = Nothing
