@@ -2,7 +2,7 @@ Imports Microsoft.Office.Interop
 
 ''' <summary>
 ''' All state is Shared, so only one mail operation can be in progress at a time. The methods pass
-''' results through these fields: _contactFolder, CurrentMailID, li_EmailDocID and EmailFolderPaht
+''' results through these fields: _mailFolder, CurrentMailID, li_EmailDocID and EmailFolderPaht
 ''' are written by one method and read by another.
 ''' </summary>
 Public Class clsEmail
@@ -20,7 +20,7 @@ Public Class clsEmail
     ''' This is the last target folder, set by gf_GetMailFolder or by the sync methods. The
     ''' attachment upload and the Drafts move read it.
     ''' </summary>
-    Private Shared _contactFolder As Outlook.MAPIFolder = Nothing
+    Private Shared _mailFolder As Outlook.MAPIFolder = Nothing
     Private Shared EmailFolderPaht As String = String.Empty
     Private Shared lp_IsMailDeletd As Boolean = False
     Private Shared lp_IsMailSaved As Boolean = False
@@ -172,9 +172,9 @@ L0:
         On Error Resume Next
         ' Every file in DownloadedFiles beside the assembly is attached. A missing folder means
         ' nothing is attached, and a failing file is skipped.
-        Dim dlls As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) + "\EmailAttachments\DownloadedFiles"
-        If System.IO.Directory.Exists(dlls) Then
-            Dim Files As String() = System.IO.Directory.GetFiles(dlls)
+        Dim ls_downloadedFilesDir As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) + "\EmailAttachments\DownloadedFiles"
+        If System.IO.Directory.Exists(ls_downloadedFilesDir) Then
+            Dim Files As String() = System.IO.Directory.GetFiles(ls_downloadedFilesDir)
             For Each file As String In Files
                 _emal.Attachments.Add(file)
             Next
@@ -188,10 +188,10 @@ L0:
     Private Shared Function lf_CreateNewMail(ByVal li_emailid As Guid, Optional ByVal lo_MailDetail As DataRow = Nothing, Optional ByVal isSentMail As Boolean = False) As Outlook.MailItem
         Dim lo_mailitem As Outlook.MailItem
         Dim lb_html, lb_project As Boolean
-        Dim ls_body As String = String.Empty
-        Dim ls_emailContacts As String = String.Empty
+        Dim ls_signatureType As String = String.Empty
+        Dim ls_signature As String = String.Empty
         Dim lb_ishtmlbody As Boolean = False
-        Dim ls_BodyType As String
+        Dim ls_signatureOption As String
         Try
             ' Without a detail row, the mail is still created in the target folder and returned
             ' blank.
@@ -201,20 +201,20 @@ L0:
             End If
             Dim Contacts = String.Empty
             lb_project = False
-            _contactFolder = gf_GetMailFolder(li_emailid, Contacts, lb_project)
+            _mailFolder = gf_GetMailFolder(li_emailid, Contacts, lb_project)
             ' Adding the item through the folder's Items creates the draft directly in the target
             ' folder.
-            lo_mailitem = _contactFolder.Items.Add(Outlook.OlItemType.olMailItem)
+            lo_mailitem = _mailFolder.Items.Add(Outlook.OlItemType.olMailItem)
             If lo_MailDetail Is Nothing Then Return lo_mailitem
             lb_html = False
             ' The option comes back as "type~signature". The part before the tilde goes into
-            ' ls_body and the part after into ls_emailContacts. For example, "HTML~" gives "HTML"
+            ' ls_signatureType and the part after into ls_signature. For example, "HTML~" gives "HTML"
             ' and "". With no options row, both stay empty.
-            ls_BodyType = clsElriTecHelper.gf_ExecuteScalar("select top(1) isnull(email_signature_type ,'')+'~'+ISNULL(email_signature,'')  as email_signature from user_sync_options where user_id='" & clsAOGeneral.GlobalUserID.ToString & "'")
-            If Not String.IsNullOrEmpty(ls_BodyType) Then
-                If ls_BodyType.Contains("~") Then
-                    ls_body = ls_BodyType.Split("~")(0).Trim
-                    ls_emailContacts = ls_BodyType.Split("~")(1).Trim
+            ls_signatureOption = clsElriTecHelper.gf_ExecuteScalar("select top(1) isnull(email_signature_type ,'')+'~'+ISNULL(email_signature,'')  as email_signature from user_sync_options where user_id='" & clsAOGeneral.GlobalUserID.ToString & "'")
+            If Not String.IsNullOrEmpty(ls_signatureOption) Then
+                If ls_signatureOption.Contains("~") Then
+                    ls_signatureType = ls_signatureOption.Split("~")(0).Trim
+                    ls_signature = ls_signatureOption.Split("~")(1).Trim
 
                 End If
             End If
@@ -235,7 +235,7 @@ L0:
                 End If
                 ' An HTML body is used only when the stored type is "HTML". Any other type keeps
                 ' plain text.
-                If Not String.IsNullOrEmpty(ls_body) AndAlso ls_body.Trim.ToUpper = "HTML" Then lb_html = True
+                If Not String.IsNullOrEmpty(ls_signatureType) AndAlso ls_signatureType.Trim.ToUpper = "HTML" Then lb_html = True
 
                 .Body = lo_MailDetail("email_text_body").ToString
                 If lb_html Then
@@ -248,7 +248,7 @@ L0:
 
                 ' The sent copy is saved into the same project or contact folder instead of Sent
                 ' Items.
-                .SaveSentMessageFolder = _contactFolder
+                .SaveSentMessageFolder = _mailFolder
             End With
 
             If lb_project Then lf_SetObjectProperties(lo_mailitem, "PROJECTNAME", lo_MailDetail("clc_project_name").ToString())
@@ -263,9 +263,9 @@ L0:
             ' The signature file is read only when the stored signature part is empty. It is
             ' loaded from the roaming Signatures folder under the add-in's name and placed above
             ' the existing HTML body.
-            If String.IsNullOrEmpty(ls_emailContacts) Then
-                Dim aa As String = Environ("appdata") & "\Microsoft\Signatures\" & clsAOGeneral.gs_AppName & ".htm"
-                lo_mailitem.HTMLBody = "<br><br>" + GetSignature(aa) & "<br>" & lo_mailitem.HTMLBody
+            If String.IsNullOrEmpty(ls_signature) Then
+                Dim ls_signatureFile As String = Environ("appdata") & "\Microsoft\Signatures\" & clsAOGeneral.gs_AppName & ".htm"
+                lo_mailitem.HTMLBody = "<br><br>" + GetSignature(ls_signatureFile) & "<br>" & lo_mailitem.HTMLBody
             End If
         Catch ex As Exception
             clsAOGeneral.OnAOOutlookErrorEvnt.Invoke("lf_CreateNewMail", New AOOutlookErrArgs(ex.ToString))
@@ -291,17 +291,17 @@ L0:
     End Function
 
     Public Shared Function gf_GetMailFolder(ByVal li_emailid As Guid, ByRef ls_email_contacta As String, Optional ByRef isprojectemail As Boolean = False) As Outlook.MAPIFolder
-        Dim lo_projectfolder As Outlook.MAPIFolder = clsAOGeneral.gf_GetArchiFolder(Outlook.OlItemType.olMailItem)
-        Dim ls_ProjectName As String = String.Empty
+        Dim lo_archiMailFolder As Outlook.MAPIFolder = clsAOGeneral.gf_GetArchiFolder(Outlook.OlItemType.olMailItem)
+        Dim ls_folderName As String = String.Empty
         Dim lo_contact As DataRow
-        Dim lo_defaultfolder As clsEmail.Enm_AOEmailFolder = clsEmail.Enm_AOEmailFolder.General_eMails
+        Dim lo_folderType As clsEmail.Enm_AOEmailFolder = clsEmail.Enm_AOEmailFolder.General_eMails
         ' Folder precedence is project first. Then come contacts from the call with True, taking
         ' the first row. Then come contacts from the call with False: a single row is used
         ' directly, and among several the first one that is not the user is taken.
-        ls_ProjectName = clsElriTecHelper.gf_GetProjectFullName(li_emailid)
-        If Not String.IsNullOrEmpty(ls_ProjectName) Then
+        ls_folderName = clsElriTecHelper.gf_GetProjectFullName(li_emailid)
+        If Not String.IsNullOrEmpty(ls_folderName) Then
             isprojectemail = True
-            lo_defaultfolder = clsEmail.Enm_AOEmailFolder.Project_eMails
+            lo_folderType = clsEmail.Enm_AOEmailFolder.Project_eMails
         Else
             Dim ld_contactlist As DataTable = clsElriTecHelper.gf_GetContactsDeailByEmailid(li_emailid, True)
             lo_contact = Nothing
@@ -328,66 +328,66 @@ L0:
             ' is "last, first", and last the contact_id text, both under "Contact eMails".
             If Not lo_contact Is Nothing Then
                 If Not String.IsNullOrEmpty(lo_contact("Company_Name").ToString) Then
-                    lo_defaultfolder = clsEmail.Enm_AOEmailFolder.Company_eMails
-                    ls_ProjectName = lo_contact("Company_Name").ToString
+                    lo_folderType = clsEmail.Enm_AOEmailFolder.Company_eMails
+                    ls_folderName = lo_contact("Company_Name").ToString
                 ElseIf Not String.IsNullOrEmpty(lo_contact("first_name").ToString) AndAlso Not String.IsNullOrEmpty(lo_contact("last_name").ToString) Then
-                    ls_ProjectName = lo_contact("last_name").ToString + ", " + lo_contact("first_name").ToString
-                    lo_defaultfolder = clsEmail.Enm_AOEmailFolder.Contact_eMails
+                    ls_folderName = lo_contact("last_name").ToString + ", " + lo_contact("first_name").ToString
+                    lo_folderType = clsEmail.Enm_AOEmailFolder.Contact_eMails
                 Else
-                    ls_ProjectName = lo_contact("contact_id").ToString
-                    lo_defaultfolder = clsEmail.Enm_AOEmailFolder.Contact_eMails
+                    ls_folderName = lo_contact("contact_id").ToString
+                    lo_folderType = clsEmail.Enm_AOEmailFolder.Contact_eMails
                 End If
             End If
         End If
         ' This resets the shared target folder. The loop below sets it again or creates the
         ' folder.
-        _contactFolder = Nothing
+        _mailFolder = Nothing
         Dim lo_parent_folder As Outlook.MAPIFolder = Nothing
         Dim ls_parentFolder As String = "General eMails"
-        If lo_defaultfolder = clsEmail.Enm_AOEmailFolder.Contact_eMails Then
+        If lo_folderType = clsEmail.Enm_AOEmailFolder.Contact_eMails Then
             ls_parentFolder = "Contact eMails"
-        ElseIf lo_defaultfolder = clsEmail.Enm_AOEmailFolder.Company_eMails Then
+        ElseIf lo_folderType = clsEmail.Enm_AOEmailFolder.Company_eMails Then
             ls_parentFolder = "Company eMails"
-        ElseIf lo_defaultfolder = clsEmail.Enm_AOEmailFolder.Project_eMails Then
+        ElseIf lo_folderType = clsEmail.Enm_AOEmailFolder.Project_eMails Then
             ls_parentFolder = "Project eMails"
         End If
         ' The category folder is created under the ElriTec mail folder when it is missing. The
         ' olFolderInbox argument makes it a mail folder.
-        For Each fold As Outlook.MAPIFolder In lo_projectfolder.Folders
+        For Each fold As Outlook.MAPIFolder In lo_archiMailFolder.Folders
             If fold.Name = ls_parentFolder Then
                 lo_parent_folder = fold
                 Exit For
             End If
         Next
         If lo_parent_folder Is Nothing Then
-            lo_parent_folder = lo_projectfolder.Folders.Add(ls_parentFolder, Outlook.OlDefaultFolders.olFolderInbox)
+            lo_parent_folder = lo_archiMailFolder.Folders.Add(ls_parentFolder, Outlook.OlDefaultFolders.olFolderInbox)
         End If
         ' All general mails share a single "eMails" subfolder. A project, company or contact with
         ' an empty name lands there as well.
-        If String.IsNullOrEmpty(ls_ProjectName) Or lo_defaultfolder = clsEmail.Enm_AOEmailFolder.General_eMails Then
-            ls_ProjectName = "eMails"
+        If String.IsNullOrEmpty(ls_folderName) Or lo_folderType = clsEmail.Enm_AOEmailFolder.General_eMails Then
+            ls_folderName = "eMails"
         End If
         Dim ls_scount As Integer = 0
         For Each fold As Outlook.MAPIFolder In lo_parent_folder.Folders
-            If fold.Name = ls_ProjectName Then
-                _contactFolder = fold
+            If fold.Name = ls_folderName Then
+                _mailFolder = fold
                 Exit For
-            ElseIf fold.Name.Contains(ls_ProjectName) AndAlso lo_defaultfolder = clsEmail.Enm_AOEmailFolder.Contact_eMails Then
-                If fold.Name = ls_ProjectName Then ls_scount = ls_scount + 1
+            ElseIf fold.Name.Contains(ls_folderName) AndAlso lo_folderType = clsEmail.Enm_AOEmailFolder.Contact_eMails Then
+                If fold.Name = ls_folderName Then ls_scount = ls_scount + 1
             End If
 
         Next
-        If _contactFolder Is Nothing Then
-            If ls_scount > 0 And lo_defaultfolder <> clsEmail.Enm_AOEmailFolder.Company_eMails Then
-                ls_ProjectName = ls_ProjectName + "[" + ls_scount.ToString + "]"
+        If _mailFolder Is Nothing Then
+            If ls_scount > 0 And lo_folderType <> clsEmail.Enm_AOEmailFolder.Company_eMails Then
+                ls_folderName = ls_folderName + "[" + ls_scount.ToString + "]"
             End If
-            _contactFolder = lo_parent_folder.Folders.Add(ls_ProjectName)
+            _mailFolder = lo_parent_folder.Folders.Add(ls_folderName)
         End If
 
         ' The path is kept for lf_MailSaved, which writes it to the email record.
-        EmailFolderPaht = _contactFolder.FolderPath
+        EmailFolderPaht = _mailFolder.FolderPath
 
-        Return _contactFolder
+        Return _mailFolder
     End Function
 
     ''' <summary>
@@ -433,8 +433,8 @@ L0:
         For Each lo_item As Object In loFolderItems
             Dim lo_mailitem As Outlook.MailItem = CType(lo_item, Outlook.MailItem)
             If Not lo_mailitem.UserProperties("OUTLOOKID") Is Nothing AndAlso (lo_mailitem.UserProperties("OUTLOOKID").Value).ToString = li_currentemilid.ToString Then
-                If Not _contactFolder Is Nothing Then
-                    lo_mailitem.Move(_contactFolder)
+                If Not _mailFolder Is Nothing Then
+                    lo_mailitem.Move(_mailFolder)
                     Exit For
                 End If
             End If
@@ -470,17 +470,17 @@ L0:
         Try
 
             ' Uploading is switched off when the user option is 0 or missing.
-            Dim fatt = clsElriTecHelper.gf_ExecuteScalar("select top(1) isnull(flag_upload_attachment_on_server,0) from user_sync_options where user_id='" & clsAOGeneral.GlobalUserID.ToString & "'")
+            Dim lo_uploadFlag = clsElriTecHelper.gf_ExecuteScalar("select top(1) isnull(flag_upload_attachment_on_server,0) from user_sync_options where user_id='" & clsAOGeneral.GlobalUserID.ToString & "'")
 
-            If fatt.ToString.Trim = "0" Then Return False
+            If lo_uploadFlag.ToString.Trim = "0" Then Return False
             If AOattachment.Count = 0 Then Return False
             Dim FolderType As clsEmail.Enm_AOEmailFolder = clsEmail.Enm_AOEmailFolder.Project_eMails
-            Dim ls_ProjectNumber, ls_ProjectName, ls_ProjecFulltName, ls_filestroage, ls_CoverImage As String
+            Dim ls_ProjectNumber, ls_ProjectName, ls_ProjecFulltName, ls_filestroage, ls_fileStorageStructure As String
             Dim li_projectid As Guid
-            ' Project storage is chosen only when the parent of _contactFolder is a "Project
+            ' Project storage is chosen only when the parent of _mailFolder is a "Project
             ' eMails" folder. Company and general folders fall to the contact branch. Callers must
-            ' set _contactFolder and CurrentMailID first.
-            If _contactFolder.Parent.Name.ToUpper.Contains("Project eMails".ToUpper) Then
+            ' set _mailFolder and CurrentMailID first.
+            If _mailFolder.Parent.Name.ToUpper.Contains("Project eMails".ToUpper) Then
                 FolderType = clsEmail.Enm_AOEmailFolder.Project_eMails
                 Dim lo_dt As DataTable
                 lo_dt = clsElriTecHelper.gf_GetProjectNumberByEamilid(CurrentMailID)
@@ -492,7 +492,7 @@ L0:
                     Guid.TryParse(lo_dt.Rows(0)("project_id").ToString, li_projectid)
                 End If
                 If Not String.IsNullOrEmpty(ls_ProjectNumber) Then
-                    ls_CoverImage = "Project Docs/" + ls_filestroage + "/EmailAttachments/EmailID_" & CurrentMailID.ToString & "/"
+                    ls_fileStorageStructure = "Project Docs/" + ls_filestroage + "/EmailAttachments/EmailID_" & CurrentMailID.ToString & "/"
 
                 End If
             Else
@@ -524,19 +524,19 @@ L0:
                 If lo_email_dr Is Nothing Then Return False
 
                 ' Example path: "Contact Docs/C<contact_id>/EmailAttachments/EmailID_<mail id>/".
-                ' For a project without a number, ls_CoverImage stays Nothing.
-                ls_CoverImage = "Contact Docs/C" + lo_email_dr("contact_id").ToString + "/EmailAttachments/EmailID_" & CurrentMailID.ToString & "/"
+                ' For a project without a number, ls_fileStorageStructure stays Nothing.
+                ls_fileStorageStructure = "Contact Docs/C" + lo_email_dr("contact_id").ToString + "/EmailAttachments/EmailID_" & CurrentMailID.ToString & "/"
             End If
 
             ' Files are staged next to the assembly in FilestoUpload\EmailID_<mail id>.
             ' CreateDirectory leaves an existing folder as it is.
             Dim ls_save_Path As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) + "\EmailAttachments\FilestoUpload\EmailID_" & CurrentMailID.ToString
-            Dim di As System.IO.DirectoryInfo = System.IO.Directory.CreateDirectory(ls_save_Path)
+            System.IO.Directory.CreateDirectory(ls_save_Path)
             Dim integer_counter As Int16 = 0
-            Dim dlls As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) + "\EmailAttachments\DownloadedFiles"
+            Dim ls_downloadedFilesDir As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) + "\EmailAttachments\DownloadedFiles"
             Dim Files As String() = Nothing
-            If System.IO.Directory.Exists(dlls) Then
-                Files = System.IO.Directory.GetFiles(dlls)
+            If System.IO.Directory.Exists(ls_downloadedFilesDir) Then
+                Files = System.IO.Directory.GetFiles(ls_downloadedFilesDir)
             End If
             For Each lo_attachment As Outlook.Attachment In AOattachment
                 If Not Files Is Nothing AndAlso Files.Select(AddressOf System.IO.Path.GetFileName).Contains(lo_attachment.FileName) Then
@@ -568,7 +568,7 @@ L0:
                     Dim doc_id = Guid.NewGuid
                     ' The document and attachment rows are written before SaveAsFile. If saving
                     ' fails, the rows are already in place.
-                    clsElriTecHelper.gf_CreateNewDocument(doc_id, lo_attachment.Parent.CreationTime, lo_attachment.Parent.LastModificationTime, lo_attachment.Parent.CreationTime, lo_attachment.FileName, lo_attachment.FileName, clsAOGeneral.GlobalOlClientID, clsAOGeneral.GlobalUserID, ls_ProjectNumber, ls_ProjectName, ls_ProjecFulltName, ls_CoverImage, ls_filestroage, 1, Guid.Empty, li_projectid, lo_attachment.FileName, "EmailAttachments/EmailID_" & CurrentMailID.ToString & "/", ls_extension)
+                    clsElriTecHelper.gf_CreateNewDocument(doc_id, lo_attachment.Parent.CreationTime, lo_attachment.Parent.LastModificationTime, lo_attachment.Parent.CreationTime, lo_attachment.FileName, lo_attachment.FileName, clsAOGeneral.GlobalOlClientID, clsAOGeneral.GlobalUserID, ls_ProjectNumber, ls_ProjectName, ls_ProjecFulltName, ls_fileStorageStructure, ls_filestroage, 1, Guid.Empty, li_projectid, lo_attachment.FileName, "EmailAttachments/EmailID_" & CurrentMailID.ToString & "/", ls_extension)
                     clsElriTecHelper.gf_CreateEmailAttachment(Guid.NewGuid, CurrentMailID, "EmailAttachments/EmailID_" & CurrentMailID.ToString & "/", Date.Now, clsAOGeneral.GlobalUserID, clsAOGeneral.GlobalUserID, Date.Now, clsAOGeneral.GlobalOlClientID, doc_id, lo_attachment.FileName, "F9K-A050203-0-" + integer_counter.ToString + "." + ls_extension, lo_attachment.FileName)
                     lo_attachment.SaveAsFile(ls_attachment_file)
                     integer_counter += 1
@@ -584,9 +584,9 @@ L0:
     Public Shared Function gf_SyncAttachment(AOattachment As Outlook.Attachments) As Boolean
         Try
 
-            Dim fatt = clsElriTecHelper.gf_ExecuteScalar("select top(1) isnull(flag_upload_attachment_on_server,0) from user_sync_options where user_id='" & clsAOGeneral.GlobalUserID.ToString & "'")
+            Dim lo_uploadFlag = clsElriTecHelper.gf_ExecuteScalar("select top(1) isnull(flag_upload_attachment_on_server,0) from user_sync_options where user_id='" & clsAOGeneral.GlobalUserID.ToString & "'")
 
-            If fatt.ToString.Trim = "0" Then Return False
+            If lo_uploadFlag.ToString.Trim = "0" Then Return False
             If AOattachment.Count = 0 Then Return False
 
             ' Builds a quoted SQL list of the current attachment names with quotes doubled. For
@@ -614,7 +614,7 @@ L0:
         Dim ld_lasrSyncOn As Date = clsAOGeneral.gf_GetLastSyncDate(Outlook.OlItemType.olMailItem)
         Dim lc_OULmailCollection As List(Of clsEmailSyncHelper) = clsOutlookHelper.gf_GetEmailSyncHelperCollection(ld_lasrSyncOn)
         Dim ls_filestroage As String
-        Dim ls_ProjectCover As String
+        Dim ls_fileStorageStructure As String
         Dim ls_projectFullname As String
         Dim current As Guid
         Dim exist_project_email As New Dictionary(Of String, String)
@@ -628,7 +628,7 @@ L0:
                 ' previous folder do not carry into this one.
                 container_contactid = Guid.Empty 'In Case of Project Email with multiple user
                 ls_filestroage = Nothing
-                ls_ProjectCover = Nothing
+                ls_fileStorageStructure = Nothing
                 ls_projectFullname = Nothing
                 clsAOGeneral.AOOutlookSyncInPrograss.Invoke(("Checking  " + li_folder.BaseFolder + " for new emails "), li_folder.EamilCollection.Count, pos)
                 pos = pos + 1
@@ -640,7 +640,7 @@ L0:
                 Dim listemail As List(Of Object) = Nothing
                 Dim ls_project As String = String.Empty
                 ls_projectFolder = li_folder.BaseFolder
-                Dim ls_contactid As DataTable
+                Dim ldt_syncedIDs As DataTable
                 Dim contactids As New List(Of String)
                 ' The user's own contact is always linked first. The company case replaces the
                 ' whole list, so there the user's contact is included only if the company list
@@ -650,7 +650,7 @@ L0:
                     Case "Project eMails".ToUpper
                         ' A project folder is named "number: name" and is split at the last colon.
                         ' For example, "2301: Library" gives ls_project "2301", ls_parentfolder "
-                        ' Library" and full name "2301: Library". Without a colon, ls_contactid is
+                        ' Library" and full name "2301: Library". Without a colon, ldt_syncedIDs is
                         ' not set here and lb_isproject stays False.
                         If Not String.IsNullOrEmpty(li_folder.EmailParentFolder) AndAlso li_folder.EmailParentFolder.Contains(":") Then
                             ls_parentfolder = li_folder.EmailParentFolder.Substring(li_folder.EmailParentFolder.LastIndexOf(":") + 1)
@@ -661,12 +661,12 @@ L0:
                             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                                 Guid.TryParse(dt.Rows(0)("project_id").ToString, li_projectid)
                                 ls_filestroage = dt.Rows(0)("folder")
-                                ls_ProjectCover = "Storage/Project Docs/" + ls_filestroage + "/Emails/"
+                                ls_fileStorageStructure = "Storage/Project Docs/" + ls_filestroage + "/Emails/"
                                 li_parentid = clsElriTecHelper.gf_GetDocumentParentID(li_projectid, clsAOGeneral.GlobalOlClientID)
                             Else
                                 Continue For
                             End If
-                            ls_contactid = clsElriTecHelper.gf_GetEamilSyncOutlookIDs(li_folder.BaseFolder.ToUpper, li_projectid.ToString)
+                            ldt_syncedIDs = clsElriTecHelper.gf_GetEamilSyncOutlookIDs(li_folder.BaseFolder.ToUpper, li_projectid.ToString)
                         End If
                     Case "Contact eMails".ToUpper
                         ' A purely numeric folder name is converted to a contact Guid. Otherwise
@@ -689,7 +689,7 @@ L0:
                         Dim ls_reply = clsElriTecHelper.gf_ExecuteScalar("select count(*) from contact where contact_id='" & current.ToString & "'")
                         If ls_reply.ToString <> "1" Then Continue For
 
-                        ls_contactid = clsElriTecHelper.gf_GetEamilSyncOutlookIDs(li_folder.BaseFolder.ToUpper, current.ToString)
+                        ldt_syncedIDs = clsElriTecHelper.gf_GetEamilSyncOutlookIDs(li_folder.BaseFolder.ToUpper, current.ToString)
                         container_contactid = current
                     Case "Company eMails".ToUpper
                         Dim dt As DataTable
@@ -709,8 +709,8 @@ L0:
                 ' OUTLOOKID only gets new contact links. Anything else is added as a new email.
                 If Not li_folder.BaseFolder.ToUpper = "Company eMails".ToUpper Then
 
-                    If ls_contactid IsNot Nothing AndAlso ls_contactid.Rows.Count > 0 Then
-                        Dim lc_mailsOutlookIDS As List(Of String) = (From dr As DataRow In ls_contactid
+                    If ldt_syncedIDs IsNot Nothing AndAlso ldt_syncedIDs.Rows.Count > 0 Then
+                        Dim lc_mailsOutlookIDS As List(Of String) = (From dr As DataRow In ldt_syncedIDs
                                                    Where Not String.IsNullOrEmpty(dr.Field(Of String)("sync_id_outlook"))
                                                    Select dr.Field(Of String)("sync_id_outlook")).ToList
                         ' A mail counts as new when it has no OUTLOOKID property, or when its
@@ -724,7 +724,7 @@ L0:
                         listemail = (From eml In li_folder.EamilCollection Select eml).ToList
                     End If
                     If Not listemail Is Nothing Then
-                        lf_AddNewEmailsToAO(Defaultconatct, current, lb_isproject, li_parentid, li_projectid, ls_parentfolder, ls_project, ls_projectFullname, ls_ProjectCover, ls_filestroage, listemail, contactids, li_folder.EmailParentFolder, container_contactid)
+                        lf_AddNewEmailsToAO(Defaultconatct, current, lb_isproject, li_parentid, li_projectid, ls_parentfolder, ls_project, ls_projectFullname, ls_fileStorageStructure, ls_filestroage, listemail, contactids, li_folder.EmailParentFolder, container_contactid)
                     End If
                 Else
                     listemail = (From eml In li_folder.EamilCollection Select eml).ToList
@@ -741,20 +741,20 @@ L0:
                                 ls_OutlookID = lo_mail.UserProperties("OUTLOOKID").Value.ToString
                             End If
                             If Not String.IsNullOrEmpty(ls_OutlookID) Then
-                                Dim ls_queary As DataTable = clsElriTecHelper.gf_GetCompanyEmailInfo(li_folder.EmailParentFolder.ToUpper, ls_OutlookID)
-                                If ls_queary IsNot Nothing AndAlso ls_queary.Rows.Count > 0 Then
+                                Dim ldt_companyEmail As DataTable = clsElriTecHelper.gf_GetCompanyEmailInfo(li_folder.EmailParentFolder.ToUpper, ls_OutlookID)
+                                If ldt_companyEmail IsNot Nothing AndAlso ldt_companyEmail.Rows.Count > 0 Then
                                     Dim olDocid As Guid
-                                    Guid.TryParse(ls_queary.Rows(0)("document_id").ToString, olDocid)
-                                    For Each lo In contactids
+                                    Guid.TryParse(ldt_companyEmail.Rows(0)("document_id").ToString, olDocid)
+                                    For Each ls_linkedContactID In contactids
                                         'Global contact
-                                        If lo = Defaultconatct.ToString AndAlso clsElriTecHelper.gf_IsEmailExists(Defaultconatct, ls_OutlookID) = 1 Then Continue For
-                                        clsElriTecHelper.gf_CreateContactDocument(Guid.NewGuid, olDocid, New Guid(lo), clsAOGeneral.GlobalOlClientID, 0)
+                                        If ls_linkedContactID = Defaultconatct.ToString AndAlso clsElriTecHelper.gf_IsEmailExists(Defaultconatct, ls_OutlookID) = 1 Then Continue For
+                                        clsElriTecHelper.gf_CreateContactDocument(Guid.NewGuid, olDocid, New Guid(ls_linkedContactID), clsAOGeneral.GlobalOlClientID, 0)
                                     Next
                                 Else
-                                    lf_AddNewEmailToAO(Defaultconatct, current, lb_isproject, li_parentid, li_projectid, ls_parentfolder, ls_project, ls_projectFullname, ls_ProjectCover, ls_filestroage, lo_mail, contactids, li_folder.EmailParentFolder, container_contactid)
+                                    lf_AddNewEmailToAO(Defaultconatct, current, lb_isproject, li_parentid, li_projectid, ls_parentfolder, ls_project, ls_projectFullname, ls_fileStorageStructure, ls_filestroage, lo_mail, contactids, li_folder.EmailParentFolder, container_contactid)
                                 End If
                             Else
-                                lf_AddNewEmailToAO(Defaultconatct, current, lb_isproject, li_parentid, li_projectid, ls_parentfolder, ls_project, ls_projectFullname, ls_ProjectCover, ls_filestroage, lo_mail, contactids, li_folder.EmailParentFolder, container_contactid)
+                                lf_AddNewEmailToAO(Defaultconatct, current, lb_isproject, li_parentid, li_projectid, ls_parentfolder, ls_project, ls_projectFullname, ls_fileStorageStructure, ls_filestroage, lo_mail, contactids, li_folder.EmailParentFolder, container_contactid)
                             End If
                         Catch ex As Exception
                             clsAOGeneral.OnAOOutlookErrorEvnt.Invoke("gf_SyncMail", New AOOutlookErrArgs("BaseFolder:" + li_folder.BaseFolder + ": EmailParentFolder:" + li_folder.EmailParentFolder + ex.ToString))
@@ -777,7 +777,7 @@ L0:
                                  ByVal isProjectMail As Boolean, ByVal parentid As Guid, ByVal projectid As Guid, ByVal projectname As String,
                                  ByVal projectnumber As String, ByVal projecnamefull As String, ByVal filestroagestructrue As String,
                                  ByVal projectFolder As String, ByRef listOfeamil As List(Of Object), ByVal EmailContactID As List(Of String), ByVal parentfolder As String, ByVal defaultcontact_id As Guid)
-        Dim MailtoUpdate As Integer = 0
+        Dim li_emailExists As Integer = 0
         Dim pos As Integer = 1
         For Each eml As Object In listOfeamil
             Try
@@ -808,8 +808,8 @@ L0:
                         ' For non-project mails, the user's own contact is skipped when the
                         ' OUTLOOKID is already linked to it.
                         If Not isProjectMail AndAlso li_EnmailContactid = loginusercontactid.ToString AndAlso Not lo_Email.UserProperties("OUTLOOKID") Is Nothing AndAlso Not String.IsNullOrEmpty(lo_Email.UserProperties("OUTLOOKID").Value.ToString) Then
-                            MailtoUpdate = clsElriTecHelper.gf_IsEmailExists(loginusercontactid, lo_Email.UserProperties("OUTLOOKID").Value)
-                            If MailtoUpdate = 1 Then Continue For
+                            li_emailExists = clsElriTecHelper.gf_IsEmailExists(loginusercontactid, lo_Email.UserProperties("OUTLOOKID").Value)
+                            If li_emailExists = 1 Then Continue For
                         End If
                         ' The container contact gets link flag 1 and every other contact gets 0.
                         If Not defaultcontact_id = Guid.Empty AndAlso defaultcontact_id.ToString.ToUpper = li_EnmailContactid.ToUpper Then
@@ -830,12 +830,12 @@ L0:
                 clsAOGeneral.lf_SetObjectProperties(eml, "ArchiOS", "SAVE")
                 clsAOGeneral.lf_SetObjectProperties(eml, "Type", "OLD")
 
-                ' CurrentMailID and _contactFolder must be set before gf_CreateEmailAttachment
+                ' CurrentMailID and _mailFolder must be set before gf_CreateEmailAttachment
                 ' runs. It reads both to build the storage path and to choose between project and
                 ' contact storage.
                 AttachmentCreated = False
                 CurrentMailID = id
-                _contactFolder = eml.Parent
+                _mailFolder = eml.Parent
                 gf_CreateEmailAttachment(eml.Attachments, True)
                 AttachmentCreated = True
                 ' The sync entry stores ls_OutlookID, and the next run's filter compares against
@@ -851,8 +851,8 @@ L0:
     Public Shared Sub lf_AddNewEmailToAO(ByVal loginusercontactid As Guid, ByVal contactid As Guid,
                                  ByVal isProjectMail As Boolean, ByVal parentid As Guid, ByVal projectid As Guid, ByVal projectname As String,
                                  ByVal projectnumber As String, ByVal projecnamefull As String, ByVal filestroagestructrue As String,
-                                 ByVal projectFolder As String, ByVal lo_Email As Outlook.MailItem, ByVal EmailContactID As List(Of String), ByVal parentfolder As String, ByVal defaultuser_id As Guid)
-        Dim li_MailtoUpdate As Int64
+                                 ByVal projectFolder As String, ByVal lo_Email As Outlook.MailItem, ByVal EmailContactID As List(Of String), ByVal parentfolder As String, ByVal defaultcontact_id As Guid)
+        Dim li_emailExists As Int64
         ' There is no local handler, so any error propagates to the per-mail catch in
         ' gf_SyncEmail.
         Dim foldrPath As String = lo_Email.Parent.FolderPath
@@ -873,10 +873,10 @@ L0:
                 ' Unlike lf_AddNewEmailsToAO, the duplicate check on the user's own contact also
                 ' applies to project mails.
                 If li_EnmailContactid = loginusercontactid.ToString AndAlso Not lo_Email.UserProperties("OUTLOOKID") Is Nothing AndAlso Not String.IsNullOrEmpty(lo_Email.UserProperties("OUTLOOKID").Value.ToString) Then
-                    li_MailtoUpdate = clsElriTecHelper.gf_IsEmailExists(loginusercontactid, lo_Email.UserProperties("OUTLOOKID").Value)
-                    If li_MailtoUpdate = 1 Then Continue For
+                    li_emailExists = clsElriTecHelper.gf_IsEmailExists(loginusercontactid, lo_Email.UserProperties("OUTLOOKID").Value)
+                    If li_emailExists = 1 Then Continue For
                 End If
-                If Not defaultuser_id = Guid.Empty AndAlso defaultuser_id.ToString.ToUpper = li_EnmailContactid.ToUpper Then
+                If Not defaultcontact_id = Guid.Empty AndAlso defaultcontact_id.ToString.ToUpper = li_EnmailContactid.ToUpper Then
                     'if admin/user is default contact of particualr contact account 
                     clsElriTecHelper.gf_CreateContactDocument(Guid.NewGuid, docid, New Guid(li_EnmailContactid), clsAOGeneral.GlobalOlClientID, 1)
                 Else
@@ -891,7 +891,7 @@ L0:
         clsAOGeneral.lf_SetObjectProperties(lo_Email, "Type", "OLD")
         AttachmentCreated = False
         CurrentMailID = id
-        _contactFolder = lo_Email.Parent
+        _mailFolder = lo_Email.Parent
         gf_CreateEmailAttachment(lo_Email.Attachments, True)
         AttachmentCreated = True
         clsElriTecHelper.gf_CreateorUpdatUserSyncEntry(clsAOGeneral.GlobalUserID, id, clsAOGeneral.GlobalOlClientID, ls_OutlookID, "user_sync_email", False)

@@ -240,7 +240,7 @@ Public Class clsEventHelper
 
     Protected Shared Sub lf_InitilizeTask(ByRef la_task As Microsoft.Office.Interop.Outlook.TaskItem, ByVal ls_subject As String, ByVal ls_description As String, _
                                           ByVal ld_startdatetime As Date, ByVal lb_statuscomleted As Boolean, ByVal ld_enddatetime As Date?, ByVal ls_owner As String, _
-                                          ByVal ls_attendee() As String, ByVal li_eventID As String, ByVal ls_completed As String, ByVal lo_RecordP As Enm_RecordPeriority)
+                                          ByVal ls_attendee() As String, ByVal li_eventID As String, ByVal ls_eventStatus As String, ByVal lo_RecordP As Enm_RecordPeriority)
 
         With la_task
             .Subject = lf_GetMergeVale(ls_subject, .Subject, lo_RecordP)
@@ -252,7 +252,7 @@ Public Class clsEventHelper
 
                 ' Only "DONE" in any case marks the task complete; an empty value keeps the
                 ' current flag.
-                .Complete = If(Not String.IsNullOrEmpty(ls_completed), If(ls_completed.ToUpper = "DONE", True, False), .Complete)
+                .Complete = If(Not String.IsNullOrEmpty(ls_eventStatus), If(ls_eventStatus.ToUpper = "DONE", True, False), .Complete)
 
                 ' A start equal to the placeholder date is replaced with the current time.
                 If Date.Parse(ld_startdatetime.ToString) = Date.Parse("#1/1/4501#") Then
@@ -369,33 +369,33 @@ Public Class clsEventHelper
             NewAppointment = arciFolder.Items.Add(OlItemType.olAppointmentItem)
             Dim AppRecurence = NewAppointment.GetRecurrencePattern()
             If la_eventFrequency.Rows.Count > 0 Then
-                Dim startttime_str As Date
-                Dim endtime_str As Date
-                Date.TryParse(la_eventFrequency.Rows(0).Item("start_datetime"), startttime_str)
-                Date.TryParse(la_eventFrequency.Rows(0).Item("stop_datetime"), endtime_str)
+                Dim ld_start As Date
+                Dim ld_stop As Date
+                Date.TryParse(la_eventFrequency.Rows(0).Item("start_datetime"), ld_start)
+                Date.TryParse(la_eventFrequency.Rows(0).Item("stop_datetime"), ld_stop)
                 ' When the stop time is earlier than the start, including a stop that failed to
                 ' parse and stayed Date.MinValue, the stop date comes from the series' latest date
                 ' and keeps the stop's time of day. For example, a stop at 10:00 with a latest
                 ' date of day Y becomes day Y at 10:00. The result is written back to the master
                 ' so the next build finds a valid stop.
-                If endtime_str < startttime_str Then
+                If ld_stop < ld_start Then
                     Dim ld_masterstopendate = clsElriTecHelper.gf_GetReccuringMaxDate(AoRecord.Item("event_Recurrence_id").ToString)
                     Dim ld_masterstopdate = ld_masterstopendate.Date
-                    Dim ld_timepartstopdate = endtime_str.TimeOfDay
-                    endtime_str = ld_masterstopdate.AddTicks(ld_timepartstopdate.Ticks)
+                    Dim ld_timepartstopdate = ld_stop.TimeOfDay
+                    ld_stop = ld_masterstopdate.AddTicks(ld_timepartstopdate.Ticks)
                     'now update master record so that it can be updated next time
-                    clsElriTecHelper.gf_UpdateReccruingMasterStartStopDate(Guid.Parse(AoRecord.Item("event_Recurrence_id").ToString), startttime_str, endtime_str)
+                    clsElriTecHelper.gf_UpdateReccruingMasterStartStopDate(Guid.Parse(AoRecord.Item("event_Recurrence_id").ToString), ld_start, ld_stop)
                 End If
                 'modifying for adding max time if the stop time is not available or is maxtime/
-                If endtime_str.Date = DateTime.Parse("1/1/4501 8:29:00 AM").Date Then
-                    Dim ld_masterstopdate = endtime_str
+                If ld_stop.Date = DateTime.Parse("1/1/4501 8:29:00 AM").Date Then
+                    Dim ld_masterstopdate = ld_stop
                     Dim maxOutlkDate = DateTime.Parse("12/31/4400 11:59:00")
-                    endtime_str = maxOutlkDate.Date
+                    ld_stop = maxOutlkDate.Date
                     Dim ld_timepartstopdate = ld_masterstopdate.TimeOfDay
-                    endtime_str = endtime_str.AddTicks(ld_timepartstopdate.Ticks)
+                    ld_stop = ld_stop.AddTicks(ld_timepartstopdate.Ticks)
                 End If
-                NewAppointment.Start = startttime_str
-                NewAppointment.End = endtime_str
+                NewAppointment.Start = ld_start
+                NewAppointment.End = ld_stop
                 Dim ProjectName As String = AoRecord.Item("project_name").ToString()
                 Dim ProjectNumber As String = AoRecord.Item("project_number").ToString()
                 If Not String.IsNullOrEmpty(ProjectNumber) Then
@@ -431,7 +431,7 @@ Public Class clsEventHelper
                 ' Monday, Wednesday and Friday. Because codes are added rather than OR-ed, a
                 ' repeated code or 7 combined with a single day produces a different mask; "1",
                 ' "1" gives 4, which is Tuesday.
-                Dim i As Long = 0
+                Dim li_dayMask As Long = 0
                 For i_iterator As Short = 0 To WeekDays.Length - 1
                     If Not String.IsNullOrEmpty(WeekDays.GetValue(i_iterator)) Then
                         ' The string code is compared to an integer through late binding, so a
@@ -439,31 +439,31 @@ Public Class clsEventHelper
                         ' outer catch.
                         Select Case WeekDays.GetValue(i_iterator)
                             Case 0
-                                i += 1
+                                li_dayMask += OlDaysOfWeek.olSunday
                             Case 1
-                                i += 2
+                                li_dayMask += OlDaysOfWeek.olMonday
                             Case 2
-                                i += 4
+                                li_dayMask += OlDaysOfWeek.olTuesday
                             Case 3
-                                i += 8
+                                li_dayMask += OlDaysOfWeek.olWednesday
                             Case 4
-                                i += 16
+                                li_dayMask += OlDaysOfWeek.olThursday
                             Case 5
-                                i += 32
+                                li_dayMask += OlDaysOfWeek.olFriday
                             Case 6
-                                i += 64
+                                li_dayMask += OlDaysOfWeek.olSaturday
                             Case 7
-                                i += 127
+                                li_dayMask += 127
                             Case 8
-                                i += 62
+                                li_dayMask += 62
                             Case 9
-                                i += 65
+                                li_dayMask += 65
                         End Select
                     End If
 
                 Next
 
-                'i returns the weekdays that was selected in Elritec for outlook
+                'li_dayMask holds the weekdays that was selected in Elritec for outlook
                 Select Case la_eventFrequency.Rows(0).Item("pattern")
 
                     Case Is = "Daily"
@@ -495,7 +495,7 @@ Public Class clsEventHelper
                             AppRecurence.Interval = 99
                         End If
 
-                        AppRecurence.DayOfWeekMask = i
+                        AppRecurence.DayOfWeekMask = li_dayMask
 
                     Case Is = "Monthly"
                         If la_eventFrequency.Rows(0).Item("pattern_type") = 1 Then
@@ -536,7 +536,7 @@ Public Class clsEventHelper
                                 AppRecurence.Instance = 5
 
                             End If
-                            AppRecurence.DayOfWeekMask = i
+                            AppRecurence.DayOfWeekMask = li_dayMask
 
                         End If
                     Case Is = "Yearly"
@@ -575,15 +575,15 @@ Public Class clsEventHelper
                                 AppRecurence.Instance = 5
 
                             End If
-                            AppRecurence.DayOfWeekMask = i
+                            AppRecurence.DayOfWeekMask = li_dayMask
                         End If
                 End Select
                 '&&&&&&&&StartTime and EndTime
-                AppRecurence.StartTime = startttime_str
-                AppRecurence.EndTime = endtime_str
+                AppRecurence.StartTime = ld_start
+                AppRecurence.EndTime = ld_stop
                 ' set pattern start and end date 
-                AppRecurence.PatternStartDate = startttime_str
-                AppRecurence.PatternEndDate = endtime_str
+                AppRecurence.PatternStartDate = ld_start
+                AppRecurence.PatternEndDate = ld_stop
                 ' The range type runs after PatternEndDate is set, so types 1 and 2 bound the
                 ' series by count, and type 3 overwrites the end date. For type 1, a saved item
                 ' takes its count from the stored series with a minimum of 1, while an unsaved one
@@ -669,7 +669,6 @@ Public Class clsEventHelper
             ListOfApp = clsOutlookHelper.gf_GetIndvidaulRecurringAppointmentList(rec_id)
         End If
 
-        Dim count = ListOfApp.Count
         For Each app In ListOfApp
             app.Delete()
         Next
@@ -710,10 +709,10 @@ Public Class clsEventHelper
             End Select
         End If
     End Sub
-    Private Shared Function gf_GetFilterReccuringAppointments(ByVal lo_masterTask As Microsoft.Office.Interop.Outlook.AppointmentItem, ByVal ListOfApp As List(Of Microsoft.Office.Interop.Outlook.AppointmentItem)) As List(Of Microsoft.Office.Interop.Outlook.AppointmentItem)
+    Private Shared Function gf_GetFilterReccuringAppointments(ByVal lo_masterAppointment As Microsoft.Office.Interop.Outlook.AppointmentItem, ByVal ListOfApp As List(Of Microsoft.Office.Interop.Outlook.AppointmentItem)) As List(Of Microsoft.Office.Interop.Outlook.AppointmentItem)
         ' Returns Nothing, not an empty list, when the master is not recurring.
-        If Not lo_masterTask.IsRecurring Then Return Nothing
-        Dim loReccurencePattern = lo_masterTask.GetRecurrencePattern
+        If Not lo_masterAppointment.IsRecurring Then Return Nothing
+        Dim loReccurencePattern = lo_masterAppointment.GetRecurrencePattern
         Dim ld_Start = loReccurencePattern.PatternStartDate
         Dim ld_end = Date.Now.AddMonths(1)
         If Not loReccurencePattern.NoEndDate Then
@@ -722,12 +721,12 @@ Public Class clsEventHelper
         ' A match needs the same interval, count, pattern end and start and end times, with a
         ' start on or after the master's pattern start.
         Return ListOfApp.Where(Function(lst As AppointmentItem) lst.IsRecurring AndAlso
-                                   lst.GetRecurrencePattern.Interval = lo_masterTask.GetRecurrencePattern.Interval AndAlso
-                                   lst.GetRecurrencePattern.Occurrences = lo_masterTask.GetRecurrencePattern.Occurrences AndAlso
+                                   lst.GetRecurrencePattern.Interval = lo_masterAppointment.GetRecurrencePattern.Interval AndAlso
+                                   lst.GetRecurrencePattern.Occurrences = lo_masterAppointment.GetRecurrencePattern.Occurrences AndAlso
                                    lst.Start >= ld_Start AndAlso
-                                   lst.GetRecurrencePattern.PatternEndDate = lo_masterTask.GetRecurrencePattern.PatternEndDate AndAlso
-                                   lst.GetRecurrencePattern.StartTime = lo_masterTask.GetRecurrencePattern.StartTime AndAlso
-                                   lst.GetRecurrencePattern.EndTime = lo_masterTask.GetRecurrencePattern.EndTime).Select(Function(lst As AppointmentItem) lst).ToList
+                                   lst.GetRecurrencePattern.PatternEndDate = lo_masterAppointment.GetRecurrencePattern.PatternEndDate AndAlso
+                                   lst.GetRecurrencePattern.StartTime = lo_masterAppointment.GetRecurrencePattern.StartTime AndAlso
+                                   lst.GetRecurrencePattern.EndTime = lo_masterAppointment.GetRecurrencePattern.EndTime).Select(Function(lst As AppointmentItem) lst).ToList
     End Function
 
     ''' <summary>
@@ -844,22 +843,22 @@ Public Class clsEventHelper
         End Select
     End Function
     Private Shared Sub lf_SetReccurringPattern(ByRef PatternType As Integer, ByRef pattern As String, ByRef daysofweek As String, _
-                                               ByRef qualifier As Integer, ByVal _app As Microsoft.Office.Interop.Outlook.RecurrencePattern)
+                                               ByRef qualifier As Integer, ByVal lo_pattern As Microsoft.Office.Interop.Outlook.RecurrencePattern)
 
         ' Any nonzero day mask gives type 2, and a zero mask gives type 1, whatever the interval.
-        If _app.DayOfWeekMask = 0 And _app.Interval = 1 Then
+        If lo_pattern.DayOfWeekMask = 0 And lo_pattern.Interval = 1 Then
             PatternType = 1
-        ElseIf _app.DayOfWeekMask <> 0 And _app.Interval = 1 Then
+        ElseIf lo_pattern.DayOfWeekMask <> 0 And lo_pattern.Interval = 1 Then
             PatternType = 2
 
-        ElseIf _app.DayOfWeekMask <> 0 And _app.Interval <> 1 Then
+        ElseIf lo_pattern.DayOfWeekMask <> 0 And lo_pattern.Interval <> 1 Then
             PatternType = 2
         Else
             PatternType = 1
         End If
 
 
-        Select Case _app.RecurrenceType
+        Select Case lo_pattern.RecurrenceType
             Case OlRecurrenceType.olRecursDaily
                 pattern = "Daily"
                 If PatternType = 2 Then
@@ -869,25 +868,25 @@ Public Class clsEventHelper
                 pattern = "Weekly"
                 ' A weekly Monday-to-Friday mask with an interval of 0 is reported as Daily, with
                 ' day code 6.
-                If _app.DayOfWeekMask = (OlDaysOfWeek.olMonday Or OlDaysOfWeek.olTuesday Or OlDaysOfWeek.olWednesday Or OlDaysOfWeek.olThursday Or OlDaysOfWeek.olFriday) AndAlso _app.Interval = 0 Then
+                If lo_pattern.DayOfWeekMask = (OlDaysOfWeek.olMonday Or OlDaysOfWeek.olTuesday Or OlDaysOfWeek.olWednesday Or OlDaysOfWeek.olThursday Or OlDaysOfWeek.olFriday) AndAlso lo_pattern.Interval = 0 Then
                     daysofweek = 6
                     pattern = "Daily"
                 ElseIf PatternType = 2 Then
-                    daysofweek = lf_GetDaysOfWeek(_app.DayOfWeekMask)
+                    daysofweek = lf_GetDaysOfWeek(lo_pattern.DayOfWeekMask)
                 End If
 
             Case OlRecurrenceType.olRecursMonthly, OlRecurrenceType.olRecursMonthNth
                 pattern = "Monthly"
                 If PatternType = 2 Then
-                    daysofweek = lf_GetAoDayValue(_app.DayOfWeekMask)
-                    qualifier = _app.Instance
+                    daysofweek = lf_GetAoDayValue(lo_pattern.DayOfWeekMask)
+                    qualifier = lo_pattern.Instance
                 End If
 
             Case OlRecurrenceType.olRecursYearly, OlRecurrenceType.olRecursYearNth
                 pattern = "Yearly"
                 If PatternType = 2 Then
-                    daysofweek = lf_GetAoDayValue(_app.DayOfWeekMask)
-                    qualifier = _app.Instance
+                    daysofweek = lf_GetAoDayValue(lo_pattern.DayOfWeekMask)
+                    qualifier = lo_pattern.Instance
                 End If
         End Select
     End Sub
@@ -898,7 +897,7 @@ Public Class clsEventHelper
         ' occur without an error reaching the caller.
         On Error Resume Next
 
-        Dim lo_uniqueLst = (From Recipent As Object In DirectCast((_app.Recipients), Microsoft.Office.Interop.Outlook.Recipients) Select DirectCast(Recipent, Microsoft.Office.Interop.Outlook.Recipient).Address).Distinct.ToList
+        Dim lo_uniqueLst = (From Recipent As Object In _app.Recipients Select DirectCast(Recipent, Microsoft.Office.Interop.Outlook.Recipient).Address).Distinct.ToList
         Dim lo_quotedLst_emailaddress = New List(Of String)
 
         For Each s In lo_uniqueLst
@@ -915,18 +914,18 @@ Public Class clsEventHelper
         Dim eventid As Long
         Dim counter As Short = 0
         Dim sSubject As String = _app.Subject
-        Dim projectName As String
         Dim projectNumber As String
+        Dim projectName As String
 
         ' Splits the bracketed prefix off the subject. For example, "[P1][Tower]:Site visit"
-        ' leaves projectName "P1", projectNumber "Tower" and sSubject "Site visit". A colon
+        ' leaves projectNumber "P1", projectName "Tower" and sSubject "Site visit". A colon
         ' without the bracket prefix makes Substring throw; On Error Resume Next skips that
         ' statement and leaves the project field unset.
         If sSubject.Contains(":") AndAlso sSubject.Length > 0 Then
-            projectName = sSubject.Substring(1, sSubject.IndexOf("]", 1) - 1)
-            projectNumber = sSubject.Substring(sSubject.IndexOf("]") + 2)
-            If projectNumber.Length > 0 Then
-                projectNumber = projectNumber.Substring(0, projectNumber.IndexOf("]"))
+            projectNumber = sSubject.Substring(1, sSubject.IndexOf("]", 1) - 1)
+            projectName = sSubject.Substring(sSubject.IndexOf("]") + 2)
+            If projectName.Length > 0 Then
+                projectName = projectName.Substring(0, projectName.IndexOf("]"))
             End If
 
             sSubject = sSubject.Substring(sSubject.IndexOf(":") + 1)
@@ -959,7 +958,7 @@ Public Class clsEventHelper
             aoContactName = "<Multiple>"
         End If
 
-        clsElriTecHelper.gf_CreateNewEvent(projectName, projectNumber, eventid, sSubject, _app.Body, gf_GetEventTypeID(gEventType.Appointment), _app.Start, _app.Start, _
+        clsElriTecHelper.gf_CreateNewEvent(projectNumber, projectName, eventid, sSubject, _app.Body, gf_GetEventTypeID(gEventType.Appointment), _app.Start, _app.Start, _
                                           _app.End, _app.Start, GlobalUserID, aoContactName, False, _app.AllDayEvent, False, False, isReccuring, recid.ToString, _app.Duration)
 
 
