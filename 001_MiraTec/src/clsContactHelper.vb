@@ -168,14 +168,14 @@ Public Class clsContactHelper
     ''' Return contacts which are not synced
     ''' </summary>
     ''' <param name="lo_contactlist"></param>
-    ''' <param name="ls_AOContactID"></param>
+    ''' <param name="ls_AOContactIDs"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Shared Function lf_GetNewOutlookContactList(ByVal lo_contactlist As List(Of Outlook.ContactItem), ByVal ls_AOContactID As String) As List(Of Outlook.ContactItem)
+    Private Shared Function lf_GetNewOutlookContactList(ByVal lo_contactlist As List(Of Outlook.ContactItem), ByVal ls_AOContactIDs As String) As List(Of Outlook.ContactItem)
         ' A contact is kept as not synced when it has no "Type" property, or when its ArchiID
-        ' is not found inside ls_AOContactID. That test is a substring search on one string,
+        ' is not found inside ls_AOContactIDs. That test is a substring search on one string,
         ' not a list lookup.
-        Return lo_contactlist.Where(Function(lst) Not (Not lst.UserProperties("Type") Is Nothing AndAlso ls_AOContactID.Contains(lst.UserProperties("ArchiID").Value.ToString))).Select(Function(lst) lst).ToList
+        Return lo_contactlist.Where(Function(lo_contact) Not (Not lo_contact.UserProperties("Type") Is Nothing AndAlso ls_AOContactIDs.Contains(lo_contact.UserProperties("ArchiID").Value.ToString))).Select(Function(lo_contact) lo_contact).ToList
     End Function
 
 
@@ -186,10 +186,10 @@ Public Class clsContactHelper
     ''' <param name="ls_AOEventID"></param>
     ''' <returns>List(Of Outlook.TaskItem)</returns>
     ''' <remarks></remarks>
-    Friend Shared Function lf_GetNewOutlookATaskList(ByVal lo_tasklist As List(Of Outlook.TaskItem), ByVal ls_AOEventID As String) As List(Of Outlook.TaskItem)
+    Friend Shared Function lf_GetNewOutlookATaskList(ByVal lo_tasklist As List(Of Outlook.TaskItem), ByVal ls_AOEventIDs As String) As List(Of Outlook.TaskItem)
         ' Tasks are filtered by the same rule as contacts: no "Type" property, or an ArchiID
-        ' not found inside ls_AOEventID.
-        Return lo_tasklist.Where(Function(lst) Not (Not lst.UserProperties("Type") Is Nothing AndAlso ls_AOEventID.Contains(lst.UserProperties("ArchiID").Value.ToString))).Select(Function(lst) lst).ToList
+        ' not found inside ls_AOEventIDs.
+        Return lo_tasklist.Where(Function(lo_task) Not (Not lo_task.UserProperties("Type") Is Nothing AndAlso ls_AOEventIDs.Contains(lo_task.UserProperties("ArchiID").Value.ToString))).Select(Function(lo_task) lo_task).ToList
     End Function
 
 
@@ -266,9 +266,9 @@ Public Class clsContactHelper
         ' list that is already filled is used as it is.
         If AOContact.Addresses.Count = 0 Then
             For Each cEntry As DataRow In loAddr.Rows
-                Dim genContact As New Address
-                gf_FillObjectProperties(genContact, cEntry)
-                AOContact.Addresses.Add(genContact)
+                Dim lo_address As New Address
+                gf_FillObjectProperties(lo_address, cEntry)
+                AOContact.Addresses.Add(lo_address)
             Next
         End If
         ' Every address is merged into the same Outlook Business fields. With several
@@ -303,31 +303,31 @@ Public Class clsContactHelper
         ' Tab names come from the "description" column of rows 0, 1 and 2 of addressTab.
         ' Missing rows fall back to Business, Home and Other. For example, with two rows the
         ' third tab is named "Other". Tab numbers are always 1, 2 and 3.
-        Dim addressTag As String = "Business"
+        Dim ls_tabName As String = "Business"
         If Not addressTab Is Nothing AndAlso addressTab.Rows.Count > 0 Then
-            addressTag = addressTab.Rows(0)("description").ToString
+            ls_tabName = addressTab.Rows(0)("description").ToString
         End If
         loAddress = lf_GetAOBusinessAddress(lo_contact, AOContact.contact_id)
         ' This replaces the fixed "Business" name that lf_GetAOBusinessAddress sets.
-        loAddress.tab_name = addressTag
+        loAddress.tab_name = ls_tabName
         loAddress.tab_number = 1
         AOContact.Addresses.Add(loAddress)
         If Not addressTab Is Nothing AndAlso addressTab.Rows.Count >= 2 Then
-            addressTag = addressTab.Rows(1)("description").ToString
+            ls_tabName = addressTab.Rows(1)("description").ToString
         Else
-            addressTag = "Home"
+            ls_tabName = "Home"
         End If
         loAddress = lf_GetAOHomeAddress(lo_contact, AOContact.contact_id)
-        loAddress.tab_name = addressTag
+        loAddress.tab_name = ls_tabName
         loAddress.tab_number = 2
         AOContact.Addresses.Add(loAddress)
         If Not addressTab Is Nothing AndAlso addressTab.Rows.Count >= 3 Then
-            addressTag = addressTab.Rows(2)("description").ToString
+            ls_tabName = addressTab.Rows(2)("description").ToString
         Else
-            addressTag = "Other"
+            ls_tabName = "Other"
         End If
         loAddress = lf_GetAOOtherAddress(lo_contact, AOContact.contact_id)
-        loAddress.tab_name = addressTag
+        loAddress.tab_name = ls_tabName
         loAddress.tab_number = 3
         AOContact.Addresses.Add(loAddress)
         Return AOContact
@@ -405,8 +405,7 @@ Public Class clsContactHelper
             ' Each counter tracks how many items of its kind have been seen. The first three
             ' e-mails go to Email1, Email2 and Email3, and later ones are left unmapped. The
             ' first two home phones go to Home and Home2, and later ones are ignored.
-            Dim FaxNo As Int16 = 1
-            Dim HomePhone As Int32 = 1
+            Dim HomePhoneCount As Int32 = 1
             Dim EmailCount As Byte = 1
             ' Every communication is flagged Dirty, even when its ItemImage matches no Case
             ' below and nothing is merged.
@@ -419,7 +418,7 @@ Public Class clsContactHelper
                         .MobileTelephoneNumber = lf_GetMergeVale(Communication.description, .MobileTelephoneNumber, lo_RecordPriority)
                         Communication.description = .MobileTelephoneNumber
                         Exit Select
-                    Case 2 ' eMail address
+                    Case gCommunicationType.eMail ' eMail address
                         If EmailCount = 1 Then
                             .Email1Address = lf_GetMergeVale(Communication.description, .Email1Address, lo_RecordPriority)
                             Communication.description = .Email1Address
@@ -432,33 +431,33 @@ Public Class clsContactHelper
                         End If
                         EmailCount += 1
                         Exit Select
-                    Case 4 ' Business Fax Number
+                    Case gCommunicationType.Fax ' Business Fax Number
                         .BusinessFaxNumber = lf_GetMergeVale(Communication.description, .BusinessFaxNumber, lo_RecordPriority)
                         Communication.description = .BusinessFaxNumber
                         Exit Select
-                    Case 5 ' Home Phone Number
-                        If HomePhone = 1 Then
+                    Case gCommunicationType.HomePhone ' Home Phone Number
+                        If HomePhoneCount = 1 Then
                             .HomeTelephoneNumber = lf_GetMergeVale(Communication.description, .HomeTelephoneNumber, lo_RecordPriority)
                             Communication.description = .HomeTelephoneNumber
-                        ElseIf HomePhone = 2 Then
+                        ElseIf HomePhoneCount = 2 Then
                             .Home2TelephoneNumber = lf_GetMergeVale(Communication.description, .Home2TelephoneNumber, lo_RecordPriority)
                             Communication.description = .Home2TelephoneNumber
                         End If
-                        HomePhone += 1
+                        HomePhoneCount += 1
                         Exit Select
-                    Case 9 ' Pager
+                    Case gCommunicationType.Pager ' Pager
                         .PagerNumber = lf_GetMergeVale(Communication.description, .PagerNumber, lo_RecordPriority)
                         Communication.description = .PagerNumber
                         Exit Select
-                    Case 10 ' Company Main Telephone Number 
+                    Case gCommunicationType.Phone ' Company Main Telephone Number 
                         .CompanyMainTelephoneNumber = lf_GetMergeVale(Communication.description, .CompanyMainTelephoneNumber, lo_RecordPriority)
                         Communication.description = .CompanyMainTelephoneNumber
                         Exit Select
-                    Case 12 ' web page
+                    Case gCommunicationType.WebPage ' web page
                         .BusinessHomePage = lf_GetMergeVale(Communication.description, .BusinessHomePage, lo_RecordPriority)
                         Communication.description = .BusinessHomePage
                         Exit Select
-                    Case 13 ' Business Phone Number
+                    Case gCommunicationType.BusinessPhone ' Business Phone Number
                         .BusinessTelephoneNumber = lf_GetMergeVale(Communication.description, .BusinessTelephoneNumber, lo_RecordPriority)
                         Communication.description = .BusinessTelephoneNumber
                         Exit Select
@@ -471,8 +470,8 @@ Public Class clsContactHelper
                 Dim commdetails = gf_GetBusinessCommunication(_addr.contact_id, _addr.address_id, _contact)
                 ' This holds the description of every communication on the address, not only
                 ' e-mails.
-                Dim currentEmail() As String = (From c As Communication In _addr.Communication Select c.description).ToArray
-                Dim newCom = (From ncm In commdetails.Where(Function(ncm) Not currentEmail.Contains(ncm.description))
+                Dim currentDescriptions() As String = (From c As Communication In _addr.Communication Select c.description).ToArray
+                Dim newCom = (From ncm In commdetails.Where(Function(ncm) Not currentDescriptions.Contains(ncm.description))
                              Select ncm).ToList
                 For Each cNewCom As Communication In newCom
                     If Not String.IsNullOrEmpty(cNewCom.description) Then

@@ -129,9 +129,9 @@ Module MainModule
             clsAOGeneral.gf_SetServerTimeDiff()
 
             If lo_op = Operation.Sync AndAlso itemType.Contains(";") Then
-                Dim ls() As String = itemType.Split(";")
+                Dim ls_types() As String = itemType.Split(";")
 
-                For Each type As String In ls
+                For Each type As String In ls_types
                     Select Case type.ToUpper
                         Case "CONTACT"     ' contact or event or email
                             ls_type = Microsoft.Office.Interop.Outlook.OlItemType.olContactItem
@@ -182,12 +182,12 @@ Module MainModule
                 Case Microsoft.Office.Interop.Outlook.OlItemType.olMailItem
                     If (lo_op = Operation.Sync) Then clsEmail.gf_SyncEmail()
                     If (lo_op = Operation.TransferFromArchiToOutlook) Then
-                        Dim la_ResourceDetailID As Guid = New Guid(li_id)   ' here the EmailByID is the ARCHI TaskID 
-                        Call clsEmail.gf_CreateOutlookEmail(la_ResourceDetailID)
+                        Dim la_EmailID As Guid = New Guid(li_id)
+                        Call clsEmail.gf_CreateOutlookEmail(la_EmailID)
                     End If
                     If (lo_op = Operation.View) Then
-                        Dim la_ResourceDetailID As Guid = New Guid(li_id)   ' here the EmailByID is the ARCHI TaskID 
-                        Call clsEmail.gf_ViewEmailDetail(la_ResourceDetailID)
+                        Dim la_EmailID As Guid = New Guid(li_id)
+                        Call clsEmail.gf_ViewEmailDetail(la_EmailID)
                     End If
             End Select
 
@@ -340,8 +340,8 @@ lblstart:
             Dim lsBuildCurVersion As String = String.Empty
             Dim lsdistributionLocation As String = String.Empty
             Dim lsModuleDescription As String = String.Empty
-            Dim lsAutoUpdateFolder As String = String.Empty
-            Dim lsWhatsNewFolder As String = String.Empty
+            Dim lsAutoUpdate As String = String.Empty
+            Dim lsWhatsNewLink As String = String.Empty
             Dim lsWhatsNew1 As String = String.Empty
             Dim lsWhatsNew2 As String = String.Empty
             Dim lsWhatsNew3 As String = String.Empty
@@ -354,11 +354,11 @@ lblstart:
                 lsMinorNumber = lsArrStr(3)
                 lsBuildNumber = lsArrStr(5)
                 lsdistributionLocation = lsArrStr(7)
-                lsAutoUpdateFolder = lsArrStr(9)
+                lsAutoUpdate = lsArrStr(9)
                 lsModuleDescription = lsArrStr(11)
                 lsLogFolder = lsArrStr(13)
                 lsDetailFolder = lsArrStr(15)
-                lsWhatsNewFolder = lsArrStr(17)
+                lsWhatsNewLink = lsArrStr(17)
                 lsWhatsNew1 = lsArrStr(19)
                 lsWhatsNew2 = lsArrStr(21)
                 lsWhatsNew3 = lsArrStr(23)
@@ -370,7 +370,7 @@ lblstart:
             ' Compared as one version, major first; text that is no number leaves lbNewer False.
             Dim lbNewer As Boolean = New Version(CInt(lsMajorNumber), CInt(lsMinorNumber), CInt(lsBuildNumber)) > New Version(CInt(lsMajorCurVersion), CInt(lsMinorCurVersion), CInt(lsBuildCurVersion))
             If lbNewer Then
-                If lsAutoUpdateFolder <> "1" Then
+                If lsAutoUpdate <> "1" Then
                     lsWebDoc = ""
                     If Not MessageOnly Then
                         If Upgrade Then
@@ -418,7 +418,7 @@ lblstart:
                         Dim frmUp As frmUpdate
                         frmUp = New frmUpdate
                         frmUp.txtMessage.Rtf = str
-                        frmUp.lblLink.Tag = lsWhatsNewFolder
+                        frmUp.lblLink.Tag = lsWhatsNewLink
                         frmUp.ShowDialog()
                         frmUp.BringToFront()
                         Application.DoEvents()
