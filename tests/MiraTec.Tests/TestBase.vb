@@ -3,7 +3,7 @@ Imports MySqlConnector
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Setup shared by the job tests: the ElriTec database that .ci/run starts (MariaDB, see
+''' Setup shared by the tests: the ElriTec database that .ci/run starts (MariaDB, see
 ''' stubs/db/start-db.sh), a user of its own for each test, and a fresh Outlook store file.
 ''' </summary>
 Public MustInherit Class TestBase

@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Windows.Forms
 
 ''' <summary>
-''' The update check, download and error report of MiraTecTool (J1, J2, J3, J15). The test stands in
+''' The update check, download and error report of MiraTecTool. The test stands in
 ''' for the vendor's servers as the HTTP proxy, as the start command does with http_proxy.
 ''' </summary>
 Public Class UpdateTests
